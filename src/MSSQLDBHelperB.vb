@@ -1,0 +1,133 @@
+Option Strict On
+Option Explicit On
+
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.Threading.Tasks
+
+' 
+' SQL Server async wrapper with statement and procedure methods.
+Public Class MSSQLDBHelperB
+    Private ReadOnly _cs As String
+    Public Sub New(connectionString As String)
+        _cs = connectionString
+    End Sub
+
+    ''' <summary>
+    ''' Nothing becomes DBNull.Value because SqlClient treats a parameter whose Value is Nothing as
+    ''' not supplied, not as SQL NULL.
+    ''' </summary>
+    Public Shared Function P(name As String, value As Object) As SqlParameter
+        Return New SqlParameter(name, If(value, DBNull.Value))
+    End Function
+
+#Region "SQL Statement (text)"
+
+    Public Async Function SelectText(sql As String, ParamArray p As SqlParameter()) As Task(Of DataTable)
+        Using cn = New SqlConnection(_cs)
+            ' Each call opens and disposes its own connection, and the 60-second timeout applies
+            ' per command. An empty ParamArray adds no parameters.
+            Dim cmd = New SqlCommand(sql, cn) With {.CommandType = CommandType.Text, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Using da = New SqlDataAdapter(cmd), dt = New DataTable()
+                ' Only the open is awaited. Fill runs synchronously on the connection that is
+                ' already open.
+                da.Fill(dt)
+                Return dt
+            End Using
+        End Using
+    End Function
+
+    Public Async Function ExecuteText(sql As String, ParamArray p As SqlParameter()) As Task(Of Integer)
+        Using cn = New SqlConnection(_cs)
+            Dim cmd = New SqlCommand(sql, cn) With {.CommandType = CommandType.Text, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    Public Async Function ScalarText(Of T)(sql As String, ParamArray p As SqlParameter()) As Task(Of T)
+        Using cn = New SqlConnection(_cs)
+            Dim cmd = New SqlCommand(sql, cn) With {.CommandType = CommandType.Text, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Dim o = Await cmd.ExecuteScalarAsync()
+            ' No row or a SQL NULL gives the default of T, such as 0 for Integer or Nothing for
+            ' String.
+            If o Is Nothing OrElse o Is DBNull.Value Then Return Nothing
+            ' T must be a type Convert.ChangeType can produce from the value. For example, a
+            ' bigint 5 read as Integer becomes 5.
+            Return CType(Convert.ChangeType(o, GetType(T)), T)
+        End Using
+    End Function
+
+#End Region
+
+#Region "Stored Procedures (by name)"
+
+    Public Async Function SelectSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of DataTable)
+        Using cn = New SqlConnection(_cs)
+            ' The name is sent as it is, and parameters are matched to the procedure by name, not
+            ' by position.
+            Dim cmd = New SqlCommand(procedureName, cn) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Using da = New SqlDataAdapter(cmd), dt = New DataTable()
+                da.Fill(dt)
+                Return dt
+            End Using
+        End Using
+    End Function
+
+    Public Async Function ExecuteSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of Integer)
+        Using cn = New SqlConnection(_cs)
+            Dim cmd = New SqlCommand(procedureName, cn) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    Public Async Function ScalarSP(Of T)(procedureName As String, ParamArray p As SqlParameter()) As Task(Of T)
+        Using cn = New SqlConnection(_cs)
+            Dim cmd = New SqlCommand(procedureName, cn) With {.CommandType = CommandType.StoredProcedure, .CommandTimeout = 60}
+            If p IsNot Nothing AndAlso p.Length > 0 Then cmd.Parameters.AddRange(p)
+            Await cn.OpenAsync()
+            Dim o = Await cmd.ExecuteScalarAsync()
+            If o Is Nothing OrElse o Is DBNull.Value Then Return Nothing
+            Return CType(Convert.ChangeType(o, GetType(T)), T)
+        End Using
+    End Function
+
+#End Region
+
+#Region "JSON / XML (SQL Server FOR JSON / FOR XML)"
+
+    Public Async Function JsonText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
+        ' Only the first column of the first row is read, and a NULL or missing result comes back
+        ' as Nothing.
+        Dim t = Await ScalarText(Of String)(sql, p)
+        ' may already be JSON
+        Return t
+    End Function
+
+    Public Async Function XmlText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
+        Dim x = Await ScalarText(Of String)(sql, p)
+        Return x
+    End Function
+
+    Public Async Function JsonSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
+        Dim t = Await ScalarSP(Of String)(procedureName, p)
+        Return t
+    End Function
+
+    Public Async Function XmlSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
+        Dim x = Await ScalarSP(Of String)(procedureName, p)
+        Return x
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,272 @@
+Imports System.IO
+Partial Public Class MSSQLDBHelperF
+
+#Region "1. OpenAsync"
+
+    ''' <summary>
+    ''' Opens the helper's SqlConnection asynchronously unless it is already open.
+    ''' </summary>
+    Public Async Function OpenAsync() As Task
+
+        ' Any state other than Open triggers an open, so every method below may call this on each
+        ' use; an already open connection is left alone.
+        If Connection.State <> ConnectionState.Open Then
+            Await Connection.OpenAsync()
+        End If
+
+    End Function
+
+#End Region
+
+#Region "2. Async drop-in replacements — all DB methods"
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_Select()</c>.
+    ''' Executes a SQL SELECT statement with DBParam parameter protection and
+    ''' returns a DataTable with the matching rows.
+    ''' </summary>
+    Public Async Function ds_SelectAsync(selectStr As String, param() As DBParameter) As Task(Of DataTable)
+        Await OpenAsync()
+        Dim dt As New DataTable()
+        Using cmd As SqlClient.SqlCommand = CreateCommand(selectStr, param)
+            Using reader As SqlClient.SqlDataReader = Await cmd.ExecuteReaderAsync()
+                ' Load reads every row before the reader is disposed.
+                dt.Load(reader)
+            End Using
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>
+    '''Async replacement for Get_Single.
+    '''Expected return is only 1 record.
+    '''If your query is only to Return 1 Record
+    '''Eg: 
+    '''    Dim dr As DataRow = Await db.Get_SingleAsync("SELECT * FROM Customers", param)
+    ''' </summary>
+    Public Async Function Get_SingleAsync(selectStr As String, ByVal param As DBParameter()) As Task(Of DataRow)
+        Dim dt As DataTable = Await ds_SelectAsync(selectStr, param)        
+        Dim dr As DataRow
+        dr = Nothing
+        ' An empty result gives Nothing, and rows after the first are loaded but ignored.
+        If dt.Rows.Count <> 0 Then
+            dr = dt.Rows(0)
+        End If
+        Return dr        
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_SelectValue()</c>.
+    ''' Executes a scalar SQL SELECT statement and returns the first column of the
+    ''' first row as an Object. Returns Nothing when no row satisfies the filter.
+    ''' </summary>
+    Public Async Function ds_SelectValueAsync(selectStr As String, param() As DBParameter) As Task(Of Object)
+        Await OpenAsync()
+        Using cmd As SqlClient.SqlCommand = CreateCommand(selectStr, param)
+            ' ExecuteScalar gives Nothing when no row matches and DBNull when the first column is
+            ' NULL.
+            Return Await cmd.ExecuteScalarAsync()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_SqlDataReader()</c>.
+    ''' Use <see cref="ds_SelectAsync"/> when you need a populated DataTable resultset;
+    ''' use this only when you need the reader directly so you can read rows forward-only
+    ''' without loading all rows with Load()
+    ''' </summary>
+    Public Async Function ds_SqlDataReaderAsync(selectStr As String, param() As DBParameter) As Task(Of SqlClient.SqlDataReader)
+        Await OpenAsync()
+        Dim cmd As SqlClient.SqlCommand = CreateCommand(selectStr, param)
+        ' The reader is returned still open and the caller owns it and must dispose it. While it
+        ' stays open, other commands on this connection fail unless the connection string enables
+        ' MARS.
+        Return Await cmd.ExecuteReaderAsync()
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_Insert()</c>.
+    ''' Builds a parameterised INSERT statement and executes it.
+    ''' </summary>
+    Public Async Function ds_InsertAsync(tblName As String, param() As DBParameter) As Task(Of Integer)
+        Await OpenAsync()
+        Dim fieldList As New Text.StringBuilder()
+        Dim valuesList As New Text.StringBuilder()
+        For i = 0 To param.Length - 1
+            If i > 0 Then
+                fieldList.Append(",")
+                valuesList.Append(",")
+            End If
+            fieldList.Append(param(i).Name)
+            valuesList.Append("@").Append(param(i).Name)
+        Next
+        ' With param Name and City on Customers this yields "INSERT INTO Customers(Name,City)
+        ' VALUES(@Name,@City)", so each Name must be both a column name and a parameter name.
+        Dim insertStr As String = "INSERT INTO " & tblName & "(" & fieldList.ToString() & ") VALUES(" & valuesList.ToString() & ")"
+        Using cmd As SqlClient.SqlCommand = CreateCommand(insertStr, param)
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_Update()</c>.
+    ''' Builds a parameterised UPDATE statement and executes it.
+    ''' </summary>
+    Public Async Function ds_UpdateAsync(tblName As String, tblPrimaryKey As String, primaryKeyRecord As Object, param() As DBParameter) As Task(Of Integer)
+        Await OpenAsync()
+        Dim fieldList As New Text.StringBuilder()
+        For i = 0 To param.Length - 1
+            If (i > 0) Then fieldList.Append(",")
+            fieldList.Append(param(i).Name)
+            fieldList.Append("=@")
+            fieldList.Append(param(i).Name)
+        Next
+        ' With param Name and City and key Id on Customers this yields "UPDATE Customers SET
+        ' Name=@Name,City=@City WHERE Id=@PK". An empty param array leaves the SET list empty and
+        ' the server rejects the statement.
+        Dim updateStr As String = "UPDATE " & tblName & " SET " & fieldList.ToString & " WHERE " & tblPrimaryKey & "=@PK"
+        Dim paramPK As New List(Of DBParameter)
+        paramPK.AddRange(param)
+        ' The key is always sent as VarChar and named PK, so param must not also hold a field
+        ' named PK.
+        paramPK.Add(New DBParameter("PK", primaryKeyRecord, SqlDbType.VarChar, 0))
+        Using cmd As SqlClient.SqlCommand = CreateCommand(updateStr, paramPK.ToArray())
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_SelectExist()</c>.
+    ''' Uses COUNT(*)
+    ''' </summary>
+    Public Async Function ds_SelectExistAsync(tblName As String, tblCriteria As String, param() As DBParameter) As Task(Of Boolean)
+        Dim countObj As Object = Await ds_SelectValueAsync("SELECT COUNT(*) FROM " & tblName & " WHERE " & tblCriteria, param)
+        ' COUNT(*) always returns one row, so countObj is never Nothing.
+        Return CInt(countObj) > 0
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>GetRecordCount()</c>.
+    ''' Returns the integer result of <c>SELECT COUNT(*) FROM tblName [WHERE sqlFilter]</c>.
+    ''' </summary>
+    Public Async Function GetRecordCountAsync(ByVal tblName As String, ByVal sqlFilter As String, ByVal param() As DBParameter) As Task(Of Integer)
+        Dim CmdStr = "SELECT COUNT(*) FROM " + tblName
+        ' sqlFilter must not be Nothing; an empty or blank filter counts every row.
+        If sqlFilter.Trim <> "" Then CmdStr = CmdStr & " WHERE " & sqlFilter
+        Return Convert.ToInt32(Await ds_SelectValueAsync(CmdStr, param))
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ExecuteNonQuery()</c>.
+    ''' Executes any SQL statement and returns the number of affected rows.
+    ''' </summary>
+    Public Async Function ExecuteNonQueryAsync(ByVal CmdStr As String, ByVal param() As DBParameter) As Task(Of Integer)
+        Await OpenAsync()
+        Using cmd As SqlClient.SqlCommand = CreateCommand(CmdStr, param)
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ExecuteStoredProc()</c>.
+    ''' Executes a stored procedure with named DBParam parameters and returns the
+    ''' affected row count.
+    ''' </summary>
+    Public Async Function ExecuteStoredProcAsync(ByVal spName As String, ByVal param() As DBParameter) As Task(Of Integer)
+        Await OpenAsync()
+        Using cmd As New SqlClient.SqlCommand(spName, Connection)
+            cmd.CommandType = CommandType.StoredProcedure
+            cmd.CommandTimeout = CommandTimeout
+            ' SqlClient rejects a command on a connection with a pending local transaction unless
+            ' the command is enlisted in it.
+            If Transaction IsNot Nothing Then cmd.Transaction = Transaction
+            For Each p In param
+                Dim dbp As New SqlClient.SqlParameter()
+                dbp.ParameterName = "@" & p.Name
+                dbp.SqlDbType = p.Type
+                ' With Size 0 or less, SqlClient infers the size from the value.
+                If p.Size > 0 Then dbp.Size = p.Size
+                ' SqlClient treats a parameter whose Value is Nothing as not supplied, so both
+                ' Nothing and DBNull are sent as DBNull.Value to pass SQL NULL.
+                dbp.Value = If(p.Value Is Nothing OrElse IsDBNull(p.Value), DBNull.Value, p.Value)
+                cmd.Parameters.Add(dbp)
+            Next
+            Return Await cmd.ExecuteNonQueryAsync()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_SelectJSON()</c>.
+    ''' Executes a SQL SELECT and returns the result as a pretty-printed JSON string.
+    ''' </summary>
+    Public Async Function ds_SelectJSONAsync(selectStr As String, param() As DBParameter) As Task(Of String)
+        Dim dt As DataTable = Await ds_SelectAsync(selectStr, param)
+        ' The DataTable is serialised as an array of objects keyed by column name.
+        Return Newtonsoft.Json.JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>ds_SelectXML()</c>.
+    ''' Executes a SQL SELECT and returns the result as an XML string with inline schema.
+    ''' </summary>
+    Public Async Function ds_SelectXMLAsync(selectStr As String, param() As DBParameter) As Task(Of String)
+        Dim dt As DataTable = Await ds_SelectAsync(selectStr, param)
+        Using sw As New StringWriter()
+            ' The inline schema keeps the column types so ReadXml can restore them.
+            dt.WriteXml(sw, XmlWriteMode.WriteSchema)
+            Return sw.ToString()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>Bulk_Insert()</c>.
+    ''' Performs a high-performance bulk copy of <paramref name="dt"/> into
+    ''' <paramref name="tblName"/> using SqlBulkCopy.
+    ''' Returns the row count of the source DataTable.
+    ''' </summary>
+    Public Async Function Bulk_InsertAsync(dt As DataTable, tblName As String, batchsize As Integer) As Task(Of Integer)
+        Await OpenAsync()
+        Using bulkCopy = New SqlClient.SqlBulkCopy(Connection)
+            bulkCopy.DestinationTableName = tblName
+            bulkCopy.BatchSize = batchsize
+            ' Zero removes the time limit, so large tables are not cut off by a timeout.
+            bulkCopy.BulkCopyTimeout = 0
+            ' Columns are mapped by name, so their order in dt need not match the table, but each
+            ' dt column must exist in the destination.
+            For Each dc As DataColumn In dt.Columns
+                bulkCopy.ColumnMappings.Add(dc.ColumnName, dc.ColumnName)
+            Next
+            Await bulkCopy.WriteToServerAsync(dt)
+        End Using
+        ' This is the source row count, not a count reported by the server.
+        Return dt.Rows.Count
+    End Function
+
+    ''' <summary>
+    ''' Async replacement for <c>Save_Source_Changes_To_DB()</c>.
+    ''' Iterates rows of an in-memory DataTable and issues a parameterised UPDATE
+    ''' for each row using every column except the primary key as the SET list.
+    ''' Returns the total number of affected rows across all updates.
+    ''' </summary>
+    Public Async Function Save_Source_Changes_To_DBAsync(dt As DataTable, tblName As String, PrimaryKeyColumn As String) As Task(Of Integer)
+        Await OpenAsync()
+        Dim rowsAffected As Integer = 0
+        ' Every row is written whatever its RowState, with one UPDATE per row, awaited in turn.
+        For Each dr As DataRow In dt.Rows
+            Dim updateList As New List(Of DBParameter)
+            For Each col As DataColumn In dt.Columns
+                ' The key column is matched case-insensitively and kept out of the SET list.
+                If col.ColumnName.ToUpper <> PrimaryKeyColumn.ToUpper Then
+                    ' Every value is sent as VarChar and the server converts it to the column
+                    ' type.
+                    updateList.Add(MSSQLDBHelperF.P(col.ColumnName, dr(col.ColumnName), SqlDbType.VarChar, 0))
+                End If
+            Next
+            rowsAffected += Await ds_UpdateAsync(tblName, PrimaryKeyColumn, dr(PrimaryKeyColumn), updateList.ToArray)
+        Next
+        Return rowsAffected
+    End Function
+
+#End Region
+
+End Class
