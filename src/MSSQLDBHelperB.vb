@@ -7,7 +7,7 @@ Imports System.Threading.Tasks
 
 ' 
 ' SQL Server async wrapper with statement and procedure methods.
-Public Class MSSQLDBHelperB
+Partial Public Class MSSQLDBHelperB
     Private ReadOnly _cs As String
     Public Sub New(connectionString As String)
         _cs = connectionString

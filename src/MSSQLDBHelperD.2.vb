@@ -2,41 +2,6 @@ Imports System.Data.SqlClient
 
 Partial Public NotInheritable Class MSSQLDBHelperD
 
-    Public Async Function QueryAsync(sql As String, ParamArray args As SqlParameter()) As Task(Of DataTable)
-        Dim table As New DataTable()
-        ' Each call opens and disposes its own connection, so separate calls share no
-        ' transaction.
-        Using connection As New SqlConnection(_connectionString)
-            Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.Text, args)
-                Using reader = Await command.ExecuteReaderAsync()
-                    table.Load(reader)
-                End Using
-            End Using
-        End Using
-        ' With no matching rows, the result is an empty table that still has its columns.
-        Return table
-    End Function
-
-    Public Async Function ExecuteAsync(sql As String, ParamArray args As SqlParameter()) As Task(Of Integer)
-        Using connection As New SqlConnection(_connectionString)
-            Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.Text, args)
-                Return Await command.ExecuteNonQueryAsync()
-            End Using
-        End Using
-    End Function
-
-    Public Async Function ScalarAsync(Of T)(sql As String, ParamArray args As SqlParameter()) As Task(Of T)
-        Using connection As New SqlConnection(_connectionString)
-            Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.Text, args)
-                Dim result As Object = Await command.ExecuteScalarAsync()
-                Return ConvertResult(Of T)(result)
-            End Using
-        End Using
-    End Function
-
     Public Async Function InsertAsync(tableName As String, values As IDictionary(Of String, Object), keyColumn As String) As Task(Of Guid)
         If values Is Nothing OrElse values.Count = 0 Then
             Throw New ArgumentException("Insert values are required.")

@@ -7,7 +7,7 @@ Imports System.Threading.Tasks
 ''' Every call uses its own connection, except InTransactionAsync, which shares one connection and
 ''' transaction with its work.
 ''' </summary>
-Public NotInheritable Class MSSQLDBHelperD
+Partial Public NotInheritable Class MSSQLDBHelperD
     Private ReadOnly _connectionString As String
 
     Public Sub New(connectionString As String)
@@ -245,7 +245,7 @@ Public NotInheritable Class MSSQLDBHelperD
 
 #Region "Helpers"
 
-    Friend Shared Function CreateCommand(cn As SqlConnection, transaction As SqlTransaction, commandText As String, commandType As CommandType, parameters As SqlParameter()) As SqlCommand
+    Friend Shared Function CreateCommand(cn As SqlConnection, transaction As SqlTransaction, commandText As String, commandType As CommandType, parameters As Common.DbParameter()) As SqlCommand
         ' Transaction is Nothing for standalone calls. Empty text is rejected before any command
         ' is built.
         If String.IsNullOrWhiteSpace(commandText) Then Throw New ArgumentException("SQL or procedure name is required.")
@@ -287,7 +287,7 @@ End Class
 ''' Given to the work of InTransactionAsync. It runs commands on that call's open connection and
 ''' transaction but never opens, commits or closes them.
 ''' </summary>
-Public NotInheritable Class DbTransactionHelper
+Partial Public NotInheritable Class DbTransactionHelper
     Private ReadOnly _connection As SqlConnection
     Private ReadOnly _transaction As SqlTransaction
 

@@ -25,7 +25,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                 End If
 
                 If parameters IsNot Nothing AndAlso parameters.Length > 0 Then
-                    For Each p In parameters
+                    For Each p As DbParameter In parameters
                         command.Parameters.Add(p)
                     Next
                 End If
@@ -72,7 +72,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                 End If
 
                 If parameters IsNot Nothing AndAlso parameters.Length > 0 Then
-                    For Each p In parameters
+                    For Each p As DbParameter In parameters
                         command.Parameters.Add(p)
                     Next
                 End If
@@ -107,7 +107,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                 End If
 
                 If parameters IsNot Nothing AndAlso parameters.Length > 0 Then
-                    For Each p In parameters
+                    For Each p As DbParameter In parameters
                         command.Parameters.Add(p)
                     Next
                 End If

@@ -1023,16 +1023,6 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         Return Table(sql, params)
     End Function
 
-    ''' <summary>Async execute</summary>
-    Public Shared Async Function ExecuteAsync(sql As String, ParamArray params As DbParameter()) As Task(Of Integer)
-        Return Execute(sql, params)
-    End Function
-
-    ''' <summary>Async scalar</summary>
-    Public Shared Async Function ScalarAsync(sql As String, ParamArray params As DbParameter()) As Task(Of Object)
-        Return Scalar(sql, params)
-    End Function
-
 #End Region
 
 End Class

@@ -1,41 +1,7 @@
 Imports System.IO
 Partial Public Class MSSQLDBHelperF
 
-#Region "1. OpenAsync"
-
-    ''' <summary>
-    ''' Opens the helper's SqlConnection asynchronously unless it is already open.
-    ''' </summary>
-    Public Async Function OpenAsync() As Task
-
-        ' Any state other than Open triggers an open, so every method below may call this on each
-        ' use; an already open connection is left alone.
-        If Connection.State <> ConnectionState.Open Then
-            Await Connection.OpenAsync()
-        End If
-
-    End Function
-
-#End Region
-
 #Region "2. Async drop-in replacements — all DB methods"
-
-    ''' <summary>
-    ''' Async replacement for <c>ds_Select()</c>.
-    ''' Executes a SQL SELECT statement with DBParam parameter protection and
-    ''' returns a DataTable with the matching rows.
-    ''' </summary>
-    Public Async Function ds_SelectAsync(selectStr As String, param() As DBParameter) As Task(Of DataTable)
-        Await OpenAsync()
-        Dim dt As New DataTable()
-        Using cmd As SqlClient.SqlCommand = CreateCommand(selectStr, param)
-            Using reader As SqlClient.SqlDataReader = Await cmd.ExecuteReaderAsync()
-                ' Load reads every row before the reader is disposed.
-                dt.Load(reader)
-            End Using
-        End Using
-        Return dt
-    End Function
 
     ''' <summary>
     '''Async replacement for Get_Single.
@@ -56,20 +22,6 @@ Partial Public Class MSSQLDBHelperF
     End Function
 
     ''' <summary>
-    ''' Async replacement for <c>ds_SelectValue()</c>.
-    ''' Executes a scalar SQL SELECT statement and returns the first column of the
-    ''' first row as an Object. Returns Nothing when no row satisfies the filter.
-    ''' </summary>
-    Public Async Function ds_SelectValueAsync(selectStr As String, param() As DBParameter) As Task(Of Object)
-        Await OpenAsync()
-        Using cmd As SqlClient.SqlCommand = CreateCommand(selectStr, param)
-            ' ExecuteScalar gives Nothing when no row matches and DBNull when the first column is
-            ' NULL.
-            Return Await cmd.ExecuteScalarAsync()
-        End Using
-    End Function
-
-    ''' <summary>
     ''' Async replacement for <c>ds_SqlDataReader()</c>.
     ''' Use <see cref="ds_SelectAsync"/> when you need a populated DataTable resultset;
     ''' use this only when you need the reader directly so you can read rows forward-only
@@ -82,57 +34,6 @@ Partial Public Class MSSQLDBHelperF
         ' stays open, other commands on this connection fail unless the connection string enables
         ' MARS.
         Return Await cmd.ExecuteReaderAsync()
-    End Function
-
-    ''' <summary>
-    ''' Async replacement for <c>ds_Insert()</c>.
-    ''' Builds a parameterised INSERT statement and executes it.
-    ''' </summary>
-    Public Async Function ds_InsertAsync(tblName As String, param() As DBParameter) As Task(Of Integer)
-        Await OpenAsync()
-        Dim fieldList As New Text.StringBuilder()
-        Dim valuesList As New Text.StringBuilder()
-        For i = 0 To param.Length - 1
-            If i > 0 Then
-                fieldList.Append(",")
-                valuesList.Append(",")
-            End If
-            fieldList.Append(param(i).Name)
-            valuesList.Append("@").Append(param(i).Name)
-        Next
-        ' With param Name and City on Customers this yields "INSERT INTO Customers(Name,City)
-        ' VALUES(@Name,@City)", so each Name must be both a column name and a parameter name.
-        Dim insertStr As String = "INSERT INTO " & tblName & "(" & fieldList.ToString() & ") VALUES(" & valuesList.ToString() & ")"
-        Using cmd As SqlClient.SqlCommand = CreateCommand(insertStr, param)
-            Return Await cmd.ExecuteNonQueryAsync()
-        End Using
-    End Function
-
-    ''' <summary>
-    ''' Async replacement for <c>ds_Update()</c>.
-    ''' Builds a parameterised UPDATE statement and executes it.
-    ''' </summary>
-    Public Async Function ds_UpdateAsync(tblName As String, tblPrimaryKey As String, primaryKeyRecord As Object, param() As DBParameter) As Task(Of Integer)
-        Await OpenAsync()
-        Dim fieldList As New Text.StringBuilder()
-        For i = 0 To param.Length - 1
-            If (i > 0) Then fieldList.Append(",")
-            fieldList.Append(param(i).Name)
-            fieldList.Append("=@")
-            fieldList.Append(param(i).Name)
-        Next
-        ' With param Name and City and key Id on Customers this yields "UPDATE Customers SET
-        ' Name=@Name,City=@City WHERE Id=@PK". An empty param array leaves the SET list empty and
-        ' the server rejects the statement.
-        Dim updateStr As String = "UPDATE " & tblName & " SET " & fieldList.ToString & " WHERE " & tblPrimaryKey & "=@PK"
-        Dim paramPK As New List(Of DBParameter)
-        paramPK.AddRange(param)
-        ' The key is always sent as VarChar and named PK, so param must not also hold a field
-        ' named PK.
-        paramPK.Add(New DBParameter("PK", primaryKeyRecord, SqlDbType.VarChar, 0))
-        Using cmd As SqlClient.SqlCommand = CreateCommand(updateStr, paramPK.ToArray())
-            Return Await cmd.ExecuteNonQueryAsync()
-        End Using
     End Function
 
     ''' <summary>
@@ -180,7 +81,7 @@ Partial Public Class MSSQLDBHelperF
             ' SqlClient rejects a command on a connection with a pending local transaction unless
             ' the command is enlisted in it.
             If Transaction IsNot Nothing Then cmd.Transaction = Transaction
-            For Each p In param
+            For Each p As DBParameter In param
                 Dim dbp As New SqlClient.SqlParameter()
                 dbp.ParameterName = "@" & p.Name
                 dbp.SqlDbType = p.Type

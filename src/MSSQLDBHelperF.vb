@@ -9,7 +9,7 @@ Imports System.Threading
 ''' connection and leave it open, so Close must be called when work is done. Calls on one instance
 ''' must not overlap, because they share the connection.
 ''' </summary>
-Public Class MSSQLDBHelperF
+Partial Public Class MSSQLDBHelperF
     Private ReadOnly _ConnectionString As String
     Private _Connection As SqlConnection
     Private _Transaction As SqlTransaction
