@@ -1,0 +1,205 @@
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+
+''' <summary>
+''' The T-SQL that the library and its tests send, made SQLite's and run on the session's
+''' connection, with its results written as TDS tokens.
+''' </summary>
+Partial Public Class Session
+
+#Region "Masking: literals and bracketed names out of the way of the rewrites"
+
+    ''' <summary>
+    ''' SQL with its string literals (marked \x01n\x01) and bracketed names (\x02n\x02) taken out,
+    ''' and its comments dropped, so that rewrites never touch them.
+    ''' </summary>
+    Private Class SqlText
+        Public ReadOnly Parts As New List(Of String)
+        Public ReadOnly Masked As String
+
+        Public Sub New(sql As String)
+            Dim sb As New StringBuilder()
+            Dim i = 0
+            While i < sql.Length
+                Dim c = sql(i)
+                Dim nextChar = If(i + 1 < sql.Length, sql(i + 1), ControlChars.NullChar)
+                Dim wordBefore = i > 0 AndAlso (Char.IsLetterOrDigit(sql(i - 1)) OrElse sql(i - 1) = "_"c)
+                If c = "'"c OrElse (Char.ToUpperInvariant(c) = "N"c AndAlso nextChar = "'"c AndAlso Not wordBefore) Then
+                    Dim start = If(c = "'"c, i, i + 1)
+                    Dim j = start + 1
+                    While j < sql.Length
+                        If sql(j) = "'"c Then
+                            If j + 1 < sql.Length AndAlso sql(j + 1) = "'"c Then j += 1 Else Exit While
+                        End If
+                        j += 1
+                    End While
+                    sb.Append(Mark(1, sql.Substring(start, Math.Min(j, sql.Length - 1) - start + 1)))
+                    i = j + 1
+                ElseIf c = "["c Then
+                    Dim j = sql.IndexOf("]"c, i)
+                    If j < 0 Then j = sql.Length - 1
+                    Dim name = sql.Substring(i, j - i + 1)
+                    i = j + 1
+                    If name.Equals("[dbo]", StringComparison.OrdinalIgnoreCase) AndAlso i < sql.Length AndAlso sql(i) = "."c Then
+                        i += 1
+                    Else
+                        sb.Append(Mark(2, name))
+                    End If
+                ElseIf c = "-"c AndAlso nextChar = "-"c Then
+                    While i < sql.Length AndAlso sql(i) <> ControlChars.Lf
+                        i += 1
+                    End While
+                ElseIf c = "/"c AndAlso nextChar = "*"c Then
+                    Dim j = sql.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                    i = If(j < 0, sql.Length, j + 2)
+                    sb.Append(" "c)
+                Else
+                    sb.Append(c)
+                    i += 1
+                End If
+            End While
+            Masked = sb.ToString()
+        End Sub
+
+        Private Function Mark(kind As Integer, text As String) As String
+            Parts.Add(text)
+            Return ChrW(kind) & (Parts.Count - 1).ToString() & ChrW(kind)
+        End Function
+
+        Public Function Unmask(s As String) As String
+            Return Regex.Replace(s, "[\x01\x02](\d+)[\x01\x02]", Function(m) Parts(CInt(m.Groups(1).Value)))
+        End Function
+
+        ''' <summary>The text of a marked string literal, without its quotes.</summary>
+        Public Function Literal(marker As String) As String
+            Dim s = Parts(CInt(marker.Trim(ChrW(1))))
+            Return s.Substring(1, s.Length - 2).Replace("''", "'")
+        End Function
+    End Class
+
+#End Region
+
+#Region "Batches and statements"
+
+    ''' <summary>Runs each statement of a batch (split on semicolons), each ending in its DONE token.</summary>
+    Private Sub RunBatch(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
+        Dim text As New SqlText(sql)
+        If Regex.IsMatch(text.Masked, "^\s*(CREATE|ALTER)\s+PROC(EDURE)?\b", RegexOptions.IgnoreCase) Then
+            CreateProcedure(text)
+            w.Done(doneToken, 0, 0, 0)
+            Return
+        End If
+        For Each statement In text.Masked.Split(";"c)
+            If statement.Trim() <> "" Then RunStatement(text, statement.Trim(), vars, w, doneToken)
+        Next
+    End Sub
+
+    ''' <summary>What RunStatement did: nothing more to run, or a RETURN with its status.</summary>
+    Private Function RunStatement(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer) As Integer?
+        Dim m = Regex.Match(statement, "^SET\s+NOCOUNT\s+(ON|OFF)$", RegexOptions.IgnoreCase)
+        If m.Success Then
+            NoCount = m.Groups(1).Value.Equals("ON", StringComparison.OrdinalIgnoreCase)
+            Return Nothing
+        End If
+        Dim procedureResult As Integer? = Nothing
+        If RunProcedureStatement(text, statement, vars, w, procedureResult) Then Return procedureResult
+        Dim keyword = Regex.Match(statement, "^\w+").Value.ToUpperInvariant()
+        Dim curCmd = If(keyword = "SELECT", &HC1, If(keyword = "INSERT", &HC3, If(keyword = "UPDATE", &HC5, If(keyword = "DELETE", &HC4, 0))))
+        Dim rows = Execute(text, Translate(statement), vars, w)
+        Dim status = If(curCmd <> 0 AndAlso Not NoCount, TdsWriter.DoneCount, 0)
+        w.Done(doneToken, status, curCmd, rows)
+        Return Nothing
+    End Function
+
+    ''' <summary>T-SQL made SQLite's, on masked text.</summary>
+    Private Function Translate(s As String) As String
+        Dim opts = RegexOptions.IgnoreCase
+        s = Regex.Replace(s, "\bdbo\.", "", opts)
+        s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", opts)
+        s = Regex.Replace(s, "@@IDENTITY\b|\bSCOPE_IDENTITY\s*\(\s*\)", "NULLIF(last_insert_rowid(),0)", opts)
+        s = Regex.Replace(s, "\(\s*MAX\s*\)", "(-1)", opts)
+        ' String concatenation next to a string literal.
+        s = Regex.Replace(s, "(\x01\d+\x01)\s*\+", "$1 ||")
+        s = Regex.Replace(s, "\+\s*(\x01\d+\x01)", "|| $1")
+        s = Regex.Replace(s, "\bOFFSET\s+(\S+)\s+ROWS?\s+FETCH\s+(?:NEXT|FIRST)\s+(\S+)\s+ROWS?\s+ONLY", "LIMIT $2 OFFSET $1", opts)
+        Dim top = Regex.Match(s, "^(SELECT\s+(?:DISTINCT\s+)?)TOP\s*\(?\s*(\d+|@\w+)\s*\)?", opts)
+        If top.Success Then s = top.Groups(1).Value & s.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
+        Dim output = Regex.Match(s, "\bOUTPUT\s+(INSERTED\.\S+(?:\s*,\s*INSERTED\.\S+)*)", opts)
+        If output.Success Then
+            s = s.Remove(output.Index, output.Length) & " RETURNING " & Regex.Replace(output.Groups(1).Value, "INSERTED\.", "", opts)
+        End If
+        If Regex.IsMatch(s, "^CREATE\s+TABLE\b", opts) Then
+            s = Regex.Replace(s, "\b(?:BIG)?INT\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?\s+PRIMARY\s+KEY(\s+(?:NON)?CLUSTERED)?", "INTEGER PRIMARY KEY AUTOINCREMENT", opts)
+            s = Regex.Replace(s, "\b(?:NON)?CLUSTERED\b", "", opts)
+            s = Regex.Replace(s, "\bDEFAULT\s+(\w+\s*\(\s*\))", "DEFAULT ($1)", opts)
+            ' Text and uniqueidentifier columns compare without regard to case, as under SQL Server's default collation.
+            s = Regex.Replace(s, "\b(N?VARCHAR|N?CHAR|N?TEXT|UNIQUEIDENTIFIER|SYSNAME)\b(\s*\(\s*-?\d+\s*\))?", "$0 COLLATE NOCASE", opts)
+        End If
+        Return TranslateCatalog(s)
+    End Function
+
+    ''' <summary>
+    ''' Runs one translated statement with the variables it names; a result set goes out as
+    ''' COLMETADATA and ROW tokens. Returns the rows it read or changed.
+    ''' </summary>
+    Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter) As Long
+        RefreshLiveViews(statement)
+        Using cmd = Db.CreateCommand()
+            cmd.CommandTimeout = 1
+            For Each name In Regex.Matches(statement, "(?<![@\w])@\w+").Cast(Of Match)().Select(Function(x) x.Value).Distinct()
+                If Not vars.ContainsKey(name) Then Throw New SqlError(137, $"Must declare the scalar variable ""{name}"".")
+                cmd.Parameters.AddWithValue(name, ColumnInfo.ToSqlite(vars(name)))
+            Next
+            cmd.CommandText = text.Unmask(statement)
+            Dim rows As New List(Of Object())
+            Dim changed As Integer
+            Using reader = cmd.ExecuteReader()
+                If reader.FieldCount > 0 Then
+                    While reader.Read()
+                        Dim values(reader.FieldCount - 1) As Object
+                        reader.GetValues(values)
+                        rows.Add(values)
+                    End While
+                    WriteResult(Describe(reader, rows), rows, w)
+                End If
+                reader.Close()
+                changed = reader.RecordsAffected
+            End Using
+            Return If(Regex.IsMatch(statement, "^SELECT\b", RegexOptions.IgnoreCase), rows.Count, Math.Max(changed, rows.Count))
+        End Using
+    End Function
+
+    ''' <summary>The columns of a result: from their declared types, else from their values.</summary>
+    Private Shared Function Describe(reader As SqliteDataReader, rows As List(Of Object())) As List(Of ColumnInfo)
+        Dim columns As New List(Of ColumnInfo)
+        For i = 0 To reader.FieldCount - 1
+            Dim ordinal = i
+            Dim values = rows.Select(Function(r) r(ordinal))
+            Dim c = ColumnInfo.FromDeclared(reader.GetName(i), reader.GetDataTypeName(i))
+            If c Is Nothing Then c = ColumnInfo.FromValues(reader.GetName(i), values) Else c.FitTo(values)
+            columns.Add(c)
+        Next
+        Return columns
+    End Function
+
+    Private Shared Sub WriteResult(columns As List(Of ColumnInfo), rows As List(Of Object()), w As TdsWriter)
+        w.U8(&H81) : w.U16(columns.Count)
+        For Each c In columns
+            ' UserType, then Flags with the column nullable: SqlClient reads a value of a column not
+            ' flagged nullable as the fixed-length type.
+            w.I32(0) : w.U16(1)
+            c.WriteTypeInfo(w)
+            w.BVarChar(c.Name)
+        Next
+        For Each row In rows
+            w.U8(&HD1)
+            For i = 0 To columns.Count - 1
+                columns(i).WriteValue(w, columns(i).Convert(row(i)))
+            Next
+        Next
+    End Sub
+
+#End Region
+
+End Class
