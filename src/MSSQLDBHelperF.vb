@@ -148,7 +148,7 @@ Partial Public Class MSSQLDBHelperF
     Public Function ds_Select(SQL As String, ParamArray Params As DBParameter()) As DataTable
         Open()
 
-        Dim dt As New DataTable
+        Dim dt As New DataTable("Table")
         Using cmd As SqlCommand = CreateCommand(SQL, Params)
             Using da As New SqlDataAdapter(cmd)
                 da.Fill(dt)
@@ -161,7 +161,7 @@ Partial Public Class MSSQLDBHelperF
     Public Async Function ds_SelectAsync(SQL As String, ParamArray Params As DBParameter()) As Task(Of DataTable)
         Await OpenAsync()
 
-        Dim dt As New DataTable
+        Dim dt As New DataTable("Table")
         Using cmd As SqlCommand = CreateCommand(SQL, Params)
             Using reader As SqlDataReader = Await cmd.ExecuteReaderAsync()
                 dt.Load(reader)

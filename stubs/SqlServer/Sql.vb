@@ -186,9 +186,9 @@ Partial Public Class Session
     Private Shared Sub WriteResult(columns As List(Of ColumnInfo), rows As List(Of Object()), w As TdsWriter)
         w.U8(&H81) : w.U16(columns.Count)
         For Each c In columns
-            ' UserType, then Flags with the column nullable: SqlClient reads a value of a column not
-            ' flagged nullable as the fixed-length type.
-            w.I32(0) : w.U16(1)
+            ' UserType, then Flags: nullable (SqlClient reads a value of a column not flagged nullable
+            ' as the fixed-length type) and updateable, as a table's column is.
+            w.I32(0) : w.U16(9)
             c.WriteTypeInfo(w)
             w.BVarChar(c.Name)
         Next
