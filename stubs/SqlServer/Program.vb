@@ -20,6 +20,9 @@ Module Program
             Using cmd = conn.CreateCommand()
                 cmd.CommandText = "PRAGMA journal_mode=WAL"
                 cmd.ExecuteNonQuery()
+                ' Stored procedures are kept as their CREATE text, so that they outlast a restart.
+                cmd.CommandText = "CREATE TABLE IF NOT EXISTS __procedures (name TEXT PRIMARY KEY COLLATE NOCASE, definition TEXT)"
+                cmd.ExecuteNonQuery()
             End Using
         End Using
         Dim listener As New TcpListener(IPAddress.Loopback, Integer.Parse(args(0)))

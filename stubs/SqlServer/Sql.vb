@@ -14,7 +14,7 @@ Partial Public Class Session
     ''' SQL with its string literals (marked \x01n\x01) and bracketed names (\x02n\x02) taken out,
     ''' and its comments dropped, so that rewrites never touch them.
     ''' </summary>
-    Private Class SqlText
+    Friend Class SqlText
         Public ReadOnly Parts As New List(Of String)
         Public ReadOnly Masked As String
 
@@ -90,20 +90,28 @@ Partial Public Class Session
             w.Done(doneToken, 0, 0, 0)
             Return
         End If
-        For Each statement In text.Masked.Split(";"c)
-            If statement.Trim() <> "" Then RunStatement(text, statement.Trim(), vars, w, doneToken)
-        Next
+        RunStatements(text, text.Masked, vars, w, doneToken)
     End Sub
 
-    ''' <summary>What RunStatement did: nothing more to run, or a RETURN with its status.</summary>
+    ''' <summary>Runs the statements of masked text in turn; a RETURN ends them with its status.</summary>
+    Private Function RunStatements(text As SqlText, masked As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer) As Integer?
+        For Each statement In masked.Split(";"c)
+            If statement.Trim() = "" Then Continue For
+            Dim returned = RunStatement(text, statement.Trim(), vars, w, doneToken)
+            If returned.HasValue Then Return returned
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Runs one statement; returns the status of a RETURN, else Nothing.</summary>
     Private Function RunStatement(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer) As Integer?
         Dim m = Regex.Match(statement, "^SET\s+NOCOUNT\s+(ON|OFF)$", RegexOptions.IgnoreCase)
         If m.Success Then
             NoCount = m.Groups(1).Value.Equals("ON", StringComparison.OrdinalIgnoreCase)
             Return Nothing
         End If
-        Dim procedureResult As Integer? = Nothing
-        If RunProcedureStatement(text, statement, vars, w, procedureResult) Then Return procedureResult
+        Dim returned As Integer? = Nothing
+        If RunProcedureStatement(text, statement, vars, w, doneToken, returned) Then Return returned
         Dim keyword = Regex.Match(statement, "^\w+").Value.ToUpperInvariant()
         Dim curCmd = If(keyword = "SELECT", &HC1, If(keyword = "INSERT", &HC3, If(keyword = "UPDATE", &HC5, If(keyword = "DELETE", &HC4, 0))))
         Dim rows = Execute(text, Translate(statement), vars, w)
@@ -141,9 +149,9 @@ Partial Public Class Session
 
     ''' <summary>
     ''' Runs one translated statement with the variables it names; a result set goes out as
-    ''' COLMETADATA and ROW tokens. Returns the rows it read or changed.
+    ''' COLMETADATA and ROW tokens, or into captured. Returns the rows it read or changed.
     ''' </summary>
-    Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter) As Long
+    Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, Optional captured As List(Of Object()) = Nothing) As Long
         RefreshLiveViews(statement)
         Using cmd = Db.CreateCommand()
             cmd.CommandTimeout = 1
@@ -161,7 +169,7 @@ Partial Public Class Session
                         reader.GetValues(values)
                         rows.Add(values)
                     End While
-                    WriteResult(Describe(reader, rows), rows, w)
+                    If captured IsNot Nothing Then captured.AddRange(rows) Else WriteResult(Describe(reader, rows), rows, w)
                 End If
                 reader.Close()
                 changed = reader.RecordsAffected
