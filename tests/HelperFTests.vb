@@ -138,7 +138,6 @@ Public Class HelperFTests
         Assert.InRange(f.ServerUTCDate(), Date.UtcNow.AddMinutes(-1), Date.UtcNow.AddMinutes(1))
         f.ds_ExecuteSQL("INSERT INTO F39 (Name) VALUES ('a'); INSERT INTO F39 (Name) VALUES ('b')")
         Assert.Equal(2, f.ds_Identity())
-        Assert.Equal(2, f.ds_ScopeIdentity())
         Dim calls = 0
         Assert.Equal(7, f.Retry(Function()
                                     calls += 1

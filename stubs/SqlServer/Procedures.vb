@@ -105,12 +105,14 @@ Partial Public Class Session
             End If
             vars(p.Name) = Evaluate(proc.Text, p.DefaultValue, vars)
         Next
-        Dim outerNoCount = NoCount
+        Dim outerNoCount = NoCount, outerScopeIdentity = ScopeIdentity
         Dim status As Integer?
+        ScopeIdentity = Nothing
         Try
             status = RunStatements(proc.Text, proc.Body, vars, w, TdsWriter.TokenDoneInProc)
         Finally
             NoCount = outerNoCount
+            ScopeIdentity = outerScopeIdentity
         End Try
         For i = 0 To args.Count - 1
             If Not args(i).IsOutput Then Continue For
@@ -127,9 +129,9 @@ Partial Public Class Session
 
     ''' <summary>The value of an expression: a variable, a literal or anything SELECT takes.</summary>
     Private Function Evaluate(text As SqlText, expression As String, vars As Dictionary(Of String, Object)) As Object
-        Dim rows As New List(Of Object())
-        Execute(text, Translate("SELECT " & expression), vars, Nothing, rows)
-        Return rows(0)(0)
+        Dim result As New QueryResult()
+        Execute(text, Translate("SELECT " & expression), vars, Nothing, result)
+        Return result.Rows(0)(0)
     End Function
 
     ''' <summary>
@@ -204,11 +206,11 @@ Partial Public Class Session
             Dim a = Regex.Match(item.Trim(), "^(@\w+)\s*=\s*(.+)$", Opts)
             names.Add(a.Groups(1).Value) : expressions.Add(a.Groups(2).Value)
         Next
-        Dim rows As New List(Of Object())
-        Dim count = Execute(text, Translate("SELECT " & String.Join(", ", expressions) & If(from.Success, rest.Substring(from.Index), "")), vars, Nothing, rows)
-        If rows.Count > 0 Then
+        Dim result As New QueryResult()
+        Dim count = Execute(text, Translate("SELECT " & String.Join(", ", expressions) & If(from.Success, rest.Substring(from.Index), "")), vars, Nothing, result)
+        If result.Rows.Count > 0 Then
             For i = 0 To names.Count - 1
-                vars(names(i)) = rows.Last()(i)
+                vars(names(i)) = result.Rows.Last()(i)
             Next
         End If
         w.Done(doneToken, If(NoCount, 0, TdsWriter.DoneCount), &HC1, count)

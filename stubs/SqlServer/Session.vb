@@ -24,6 +24,8 @@ Partial Public Class Session
     Private ReadOnly _dbPath As String
     Private Db As SqliteConnection
     Private NoCount As Boolean
+    ''' <summary>The key of the last row inserted in the running batch or procedure (SCOPE_IDENTITY()).</summary>
+    Private ScopeIdentity As Long?
     Private _transaction As Long
 
     Public Sub New(client As TcpClient, dbPath As String)
@@ -71,6 +73,7 @@ Partial Public Class Session
         conn.Open()
         conn.CreateFunction("GETDATE", Function() ColumnInfo.FormatDate(Date.Now), isDeterministic:=False)
         conn.CreateFunction("GETUTCDATE", Function() ColumnInfo.FormatDate(Date.UtcNow), isDeterministic:=False)
+        conn.CreateFunction("SCOPE_IDENTITY", Function() ScopeIdentity, isDeterministic:=False)
         conn.CreateFunction("NEWID", Function() Guid.NewGuid().ToString("D").ToUpperInvariant(), isDeterministic:=False)
         RegisterServerFunctions(conn)
         Return conn

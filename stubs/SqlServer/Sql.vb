@@ -90,6 +90,7 @@ Partial Public Class Session
             w.Done(doneToken, 0, 0, 0)
             Return
         End If
+        ScopeIdentity = Nothing
         RunStatements(text, text.Masked, vars, w, doneToken)
     End Sub
 
@@ -111,10 +112,11 @@ Partial Public Class Session
             Return Nothing
         End If
         Dim returned As Integer? = Nothing
-        If RunProcedureStatement(text, statement, vars, w, doneToken, returned) Then Return returned
+        If RunProcedureStatement(text, statement, vars, w, doneToken, returned) OrElse RunForClause(text, statement, vars, w, doneToken) Then Return returned
         Dim keyword = Regex.Match(statement, "^\w+").Value.ToUpperInvariant()
         Dim curCmd = If(keyword = "SELECT", &HC1, If(keyword = "INSERT", &HC3, If(keyword = "UPDATE", &HC5, If(keyword = "DELETE", &HC4, 0))))
         Dim rows = Execute(text, Translate(statement), vars, w)
+        If curCmd = &HC3 AndAlso rows > 0 Then ScopeIdentity = SQLitePCL.raw.sqlite3_last_insert_rowid(Db.Handle)
         Dim status = If(curCmd <> 0 AndAlso Not NoCount, TdsWriter.DoneCount, 0)
         w.Done(doneToken, status, curCmd, rows)
         Return Nothing
@@ -125,7 +127,7 @@ Partial Public Class Session
         Dim opts = RegexOptions.IgnoreCase
         s = Regex.Replace(s, "\bdbo\.", "", opts)
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", opts)
-        s = Regex.Replace(s, "@@IDENTITY\b|\bSCOPE_IDENTITY\s*\(\s*\)", "NULLIF(last_insert_rowid(),0)", opts)
+        s = Regex.Replace(s, "@@IDENTITY\b", "NULLIF(last_insert_rowid(),0)", opts)
         s = Regex.Replace(s, "\(\s*MAX\s*\)", "(-1)", opts)
         ' String concatenation next to a string literal.
         s = Regex.Replace(s, "(\x01\d+\x01)\s*\+", "$1 ||")
@@ -151,7 +153,7 @@ Partial Public Class Session
     ''' Runs one translated statement with the variables it names; a result set goes out as
     ''' COLMETADATA and ROW tokens, or into captured. Returns the rows it read or changed.
     ''' </summary>
-    Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, Optional captured As List(Of Object()) = Nothing) As Long
+    Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, Optional captured As QueryResult = Nothing) As Long
         RefreshLiveViews(statement)
         Using cmd = Db.CreateCommand()
             cmd.CommandTimeout = 1
@@ -169,7 +171,13 @@ Partial Public Class Session
                         reader.GetValues(values)
                         rows.Add(values)
                     End While
-                    If captured IsNot Nothing Then captured.AddRange(rows) Else WriteResult(Describe(reader, rows), rows, w)
+                    Dim columns = Describe(reader, rows)
+                    If captured Is Nothing Then
+                        WriteResult(columns, rows, w)
+                    Else
+                        captured.Columns = columns
+                        captured.Rows = rows
+                    End If
                 End If
                 reader.Close()
                 changed = reader.RecordsAffected
@@ -190,6 +198,12 @@ Partial Public Class Session
         Next
         Return columns
     End Function
+
+    ''' <summary>A result set kept instead of sent.</summary>
+    Private Class QueryResult
+        Public Columns As New List(Of ColumnInfo)
+        Public Rows As New List(Of Object())
+    End Class
 
     Private Shared Sub WriteResult(columns As List(Of ColumnInfo), rows As List(Of Object()), w As TdsWriter)
         w.U8(&H81) : w.U16(columns.Count)
