@@ -44,7 +44,7 @@ Public Class HelperTests
         Dim cs = db.ConnectionString
         MSSQLDBHelperA.ExecuteNonQuery(cs, "CREATE TABLE A4 (Name NVARCHAR(50), Price DECIMAL(10,2))")
         Assert.Equal(1, MSSQLDBHelperA.ExecuteNonQuery(cs, "INSERT INTO A4 VALUES (@N, @P)", New List(Of SqlParameter) From {New SqlParameter("@N", "cap"), New SqlParameter("@P", 2.5D)}))
-        Assert.Equal(2.5D, MSSQLDBHelperA.ExecuteScalar(cs, "SELECT Price FROM A4"))
+        Assert.Equal(2.5D, CDec(MSSQLDBHelperA.ExecuteScalar(cs, "SELECT Price FROM A4")))
         Assert.Equal("cap", MSSQLDBHelperA.ExecuteQuery(cs, "SELECT Name FROM A4 WHERE Price > @P", New List(Of SqlParameter) From {New SqlParameter("@P", 1)}).Rows(0)(0))
         Assert.StartsWith("Database read error: ", Assert.Throws(Of ApplicationException)(Sub() MSSQLDBHelperA.ExecuteQuery(cs, "SELECT * FROM Missing")).Message)
         Assert.StartsWith("Database write error: ", Assert.Throws(Of ApplicationException)(Sub() MSSQLDBHelperA.ExecuteNonQuery(cs, "DELETE FROM Missing")).Message)

@@ -160,7 +160,9 @@ Partial Public Class Session
         r.SkipAllHeaders()
         Dim w = Response(status)
         Dim sql = r.Unicode((data.Length - r.Position) \ 2)
-        Guarded(w, TdsWriter.TokenDone, "", Sub() RunBatch(sql, NewVariables(), w, TdsWriter.TokenDone))
+        Guarded(w, TdsWriter.TokenDone, "", Sub()
+                                                 If Not RunBulkStatement(sql, w) Then RunBatch(sql, NewVariables(), w, TdsWriter.TokenDone)
+                                             End Sub)
         Return w.EndMessage()
     End Function
 

@@ -187,16 +187,30 @@ Partial Public Class Session
     End Function
 
     ''' <summary>The columns of a result: from their declared types, else from their values.</summary>
-    Private Shared Function Describe(reader As SqliteDataReader, rows As List(Of Object())) As List(Of ColumnInfo)
+    Private Function Describe(reader As SqliteDataReader, rows As List(Of Object())) As List(Of ColumnInfo)
         Dim columns As New List(Of ColumnInfo)
         For i = 0 To reader.FieldCount - 1
             Dim ordinal = i
             Dim values = rows.Select(Function(r) r(ordinal))
             Dim c = ColumnInfo.FromDeclared(reader.GetName(i), reader.GetDataTypeName(i))
+            If c IsNot Nothing AndAlso c.Kind = SqlKind.Decimal Then c.Scale = DeclaredScale(reader, i)
             If c Is Nothing Then c = ColumnInfo.FromValues(reader.GetName(i), values) Else c.FitTo(values)
             columns.Add(c)
         Next
         Return columns
+    End Function
+
+    ''' <summary>The scale s of a column declared DECIMAL(p,s), which SQLite keeps only in the table's definition.</summary>
+    Private Function DeclaredScale(reader As SqliteDataReader, ordinal As Integer) As Integer
+        Dim column = reader.GetSchemaTable().Rows(ordinal)
+        If column("BaseTableName") Is DBNull.Value Then Return 0
+        Using cmd = Db.CreateCommand()
+            cmd.CommandText = "SELECT type FROM pragma_table_info($table) WHERE name = $column"
+            cmd.Parameters.AddWithValue("$table", column("BaseTableName"))
+            cmd.Parameters.AddWithValue("$column", column("BaseColumnName"))
+            Dim m = Regex.Match(If(TryCast(cmd.ExecuteScalar(), String), ""), ",\s*(\d+)\s*\)")
+            Return If(m.Success, Integer.Parse(m.Groups(1).Value), 0)
+        End Using
     End Function
 
     ''' <summary>A result set kept instead of sent.</summary>

@@ -182,11 +182,36 @@ Public Class ColumnInfo
 
     ''' <summary>Reads a parameter's TYPE_INFO and value from an RPC request.</summary>
     Public Shared Function ReadTypedValue(r As TdsReader) As Object
-        Dim type = r.U8()
-        Select Case type
+        Return ReadValue(r, ReadTypeInfo(r))
+    End Function
+
+    ''' <summary>Reads a TYPE_INFO: the type byte, then its length, precision and scale, or collation.</summary>
+    Public Shared Function ReadTypeInfo(r As TdsReader) As WireType
+        Dim t As New WireType With {.Type = r.U8()}
+        Select Case t.Type
+            Case &H30, &H32, &H34, &H38, &H7F, &H3B, &H3E, &H3D, &H3C, &H28
+            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
+                t.MaxLength = r.U8()
+            Case &H6A, &H6C
+                t.MaxLength = r.U8() : r.U8() : t.Scale = r.U8()
+            Case &H29, &H2A, &H2B
+                t.Scale = r.U8()
+            Case &HA5, &HAD
+                t.MaxLength = r.U16()
+            Case &HA7, &HAF, &HE7, &HEF
+                t.MaxLength = r.U16() : r.Bytes(5)
+            Case Else
+                Throw New SqlError(8009, $"The stand-in takes no values of TDS type 0x{t.Type:X2}.")
+        End Select
+        Return t
+    End Function
+
+    ''' <summary>Reads one value of a type whose TYPE_INFO has been read; NULL is DBNull.Value.</summary>
+    Public Shared Function ReadValue(r As TdsReader, t As WireType) As Object
+        Select Case t.Type
             Case &H30 : Return r.U8()
             Case &H32 : Return r.U8() <> 0
-            Case &H34 : Return CShort(r.U16() - If(r.Data(r.Position - 1) >= &H80, 65536, 0))
+            Case &H34 : Return BitConverter.ToInt16(r.Bytes(2), 0)
             Case &H38 : Return r.I32()
             Case &H7F : Return r.I64()
             Case &H3B : Return BitConverter.ToSingle(r.Bytes(4), 0)
@@ -194,50 +219,41 @@ Public Class ColumnInfo
             Case &H3D : Return ReadFixed(&H6F, 8, r)
             Case &H3C : Return ReadFixed(&H6E, 8, r)
             Case &H26, &H68, &H6D, &H6E, &H6F, &H24
-                r.U8()
                 Dim len = r.U8()
                 If len = 0 Then Return DBNull.Value
-                Return ReadFixed(type, len, r)
+                Return ReadFixed(t.Type, len, r)
             Case &H6A, &H6C
-                r.U8() : r.U8()
-                Dim scale = r.U8()
                 Dim len = r.U8()
                 If len = 0 Then Return DBNull.Value
                 Dim sign = r.U8()
                 Dim magnitude As New BigInteger(r.Bytes(len - 1).Concat({CByte(0)}).ToArray())
-                Dim d = CDec(magnitude) / CDec(Math.Pow(10, scale))
+                Dim d = CDec(magnitude) / CDec(Math.Pow(10, t.Scale))
                 Return If(sign = 0, -d, d)
             Case &H28
                 Dim len = r.U8()
                 If len = 0 Then Return DBNull.Value
                 Return Date.MinValue.AddDays(ReadUnsigned(r, 3))
             Case &H29, &H2A, &H2B
-                Dim scale = r.U8()
                 Dim len = r.U8()
                 If len = 0 Then Return DBNull.Value
-                Dim timeLen = If(scale <= 2, 3, If(scale <= 4, 4, 5))
-                Dim time = TimeSpan.FromTicks(ReadUnsigned(r, timeLen) * CLng(Math.Pow(10, 7 - scale)))
-                If type = &H29 Then Return time
+                Dim timeLen = If(t.Scale <= 2, 3, If(t.Scale <= 4, 4, 5))
+                Dim time = TimeSpan.FromTicks(ReadUnsigned(r, timeLen) * CLng(Math.Pow(10, 7 - t.Scale)))
+                If t.Type = &H29 Then Return time
                 Dim d = Date.MinValue.AddDays(ReadUnsigned(r, 3)).Add(time)
-                If type = &H2A Then Return d
-                Dim offset = TimeSpan.FromMinutes(CShort(r.U16() - If(r.Data(r.Position - 1) >= &H80, 65536, 0)))
+                If t.Type = &H2A Then Return d
+                Dim offset = TimeSpan.FromMinutes(BitConverter.ToInt16(r.Bytes(2), 0))
                 Return New DateTimeOffset(d.Add(offset), offset)
-            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF
-                Dim maxLen = r.U16()
-                Dim isText = type <> &HA5 AndAlso type <> &HAD
-                If isText Then r.Bytes(5)
+            Case Else
                 Dim bytes As Byte()
-                If maxLen = &HFFFF Then
+                If t.MaxLength = &HFFFF Then
                     bytes = ReadPlp(r)
                 Else
                     Dim len = r.U16()
                     bytes = If(len = &HFFFF, Nothing, r.Bytes(len))
                 End If
                 If bytes Is Nothing Then Return DBNull.Value
-                If Not isText Then Return bytes
-                Return If(type = &HE7 OrElse type = &HEF, Encoding.Unicode.GetString(bytes), Encoding.Latin1.GetString(bytes))
-            Case Else
-                Throw New SqlError(8009, $"The stand-in takes no parameters of TDS type 0x{type:X2}.")
+                If t.Type = &HA5 OrElse t.Type = &HAD Then Return bytes
+                Return If(t.Type = &HE7 OrElse t.Type = &HEF, Encoding.Unicode.GetString(bytes), Encoding.Latin1.GetString(bytes))
         End Select
     End Function
 
@@ -285,6 +301,13 @@ Public Class ColumnInfo
         Loop
         Return result.ToArray()
     End Function
+End Class
+
+''' <summary>A value's TDS type as a client describes it.</summary>
+Public Class WireType
+    Public Type As Byte
+    Public MaxLength As Integer
+    Public Scale As Integer
 End Class
 
 ''' <summary>An error that goes back to the client as an ERROR token with its number.</summary>
