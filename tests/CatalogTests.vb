@@ -81,7 +81,7 @@ Public Class CatalogTests
         Dim tables = names(Await Q.GetTablesAsync(cs))
         Assert.Contains("C43", tables)
         Assert.DoesNotContain("C43View", tables)
-        Assert.Equal(tables.OrderBy(Function(t) t, StringComparer.Ordinal), tables)
+        Assert.Equal(tables.OrderBy(Function(t) t, StringComparer.OrdinalIgnoreCase), tables)
         Assert.Contains("C43View", names(Await Q.GetViewsAsync(cs)))
         Assert.Contains("C43Proc", names(Await Q.GetProceduresAsync(cs)))
         Assert.Empty((Await Q.GetFunctionsAsync(cs)).Rows)

@@ -30,7 +30,7 @@ Partial Public Class Session
     End Function
 
     Private Shared Function Parse(text As SqlText) As Procedure
-        Dim m = Regex.Match(text.Masked, "^\s*(?:CREATE|ALTER)\s+PROC(?:EDURE)?\s+(\x02\d+\x02|[\w.]+)(.*?)\bAS\b(.*)$", Opts)
+        Dim m = Regex.Match(text.Masked, "^\s*(?:CREATE(?:\s+OR\s+ALTER)?|ALTER)\s+PROC(?:EDURE)?\s+(\x02\d+\x02|[\w.]+)(.*?)\bAS\b(.*)$", Opts)
         If Not m.Success Then Throw New SqlError(102, "Incorrect syntax near 'PROCEDURE'.")
         Dim proc As New Procedure With {.Text = text}
         proc.Name = Regex.Replace(text.Unmask(m.Groups(1).Value).Replace("[", "").Replace("]", ""), "^dbo\.", "", RegexOptions.IgnoreCase)
@@ -62,7 +62,7 @@ Partial Public Class Session
 
     Private Sub CreateProcedure(text As SqlText)
         Dim proc = Parse(text)
-        Dim replace = Regex.IsMatch(text.Masked, "^\s*ALTER\b", Opts)
+        Dim replace = Regex.IsMatch(text.Masked, "^\s*(CREATE\s+OR\s+)?ALTER\b", Opts)
         If Not replace AndAlso FindProcedure(proc.Name) IsNot Nothing Then
             Throw New SqlError(2714, $"There is already an object named '{proc.Name}' in the database.")
         End If

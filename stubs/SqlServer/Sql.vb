@@ -85,7 +85,7 @@ Partial Public Class Session
     ''' <summary>Runs each statement of a batch (split on semicolons), each ending in its DONE token.</summary>
     Private Sub RunBatch(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
         Dim text As New SqlText(sql)
-        If Regex.IsMatch(text.Masked, "^\s*(CREATE|ALTER)\s+PROC(EDURE)?\b", RegexOptions.IgnoreCase) Then
+        If Regex.IsMatch(text.Masked, "^\s*(CREATE(\s+OR\s+ALTER)?|ALTER)\s+PROC(EDURE)?\b", RegexOptions.IgnoreCase) Then
             CreateProcedure(text)
             w.Done(doneToken, 0, 0, 0)
             Return
@@ -129,6 +129,9 @@ Partial Public Class Session
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", opts)
         s = Regex.Replace(s, "@@IDENTITY\b", "NULLIF(last_insert_rowid(),0)", opts)
         s = Regex.Replace(s, "\(\s*MAX\s*\)", "(-1)", opts)
+        ' A case-sensitive collation compares as SQLite's BINARY, a case-insensitive one as NOCASE.
+        s = Regex.Replace(s, "\bCOLLATE\s+\w*_CS_\w*", "COLLATE BINARY", opts)
+        s = Regex.Replace(s, "\bCOLLATE\s+\w*_CI_\w*", "COLLATE NOCASE", opts)
         ' String concatenation next to a string literal.
         s = Regex.Replace(s, "(\x01\d+\x01)\s*\+", "$1 ||")
         s = Regex.Replace(s, "\+\s*(\x01\d+\x01)", "|| $1")

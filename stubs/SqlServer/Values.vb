@@ -200,6 +200,10 @@ Public Class ColumnInfo
                 t.MaxLength = r.U16()
             Case &HA7, &HAF, &HE7, &HEF
                 t.MaxLength = r.U16() : r.Bytes(5)
+            Case &H22
+                t.MaxLength = r.I32()
+            Case &H23, &H63
+                t.MaxLength = r.I32() : r.Bytes(5)
             Case Else
                 Throw New SqlError(8009, $"The stand-in takes no values of TDS type 0x{t.Type:X2}.")
         End Select
@@ -245,15 +249,18 @@ Public Class ColumnInfo
                 Return New DateTimeOffset(d.Add(offset), offset)
             Case Else
                 Dim bytes As Byte()
-                If t.MaxLength = &HFFFF Then
+                If t.Type = &H22 OrElse t.Type = &H23 OrElse t.Type = &H63 Then
+                    Dim len = r.I32()
+                    bytes = If(len = -1, Nothing, r.Bytes(len))
+                ElseIf t.MaxLength = &HFFFF Then
                     bytes = ReadPlp(r)
                 Else
                     Dim len = r.U16()
                     bytes = If(len = &HFFFF, Nothing, r.Bytes(len))
                 End If
                 If bytes Is Nothing Then Return DBNull.Value
-                If t.Type = &HA5 OrElse t.Type = &HAD Then Return bytes
-                Return If(t.Type = &HE7 OrElse t.Type = &HEF, Encoding.Unicode.GetString(bytes), Encoding.Latin1.GetString(bytes))
+                If t.Type = &HA5 OrElse t.Type = &HAD OrElse t.Type = &H22 Then Return bytes
+                Return If(t.Type = &HE7 OrElse t.Type = &HEF OrElse t.Type = &H63, Encoding.Unicode.GetString(bytes), Encoding.Latin1.GetString(bytes))
         End Select
     End Function
 
