@@ -115,8 +115,9 @@ Partial Public Class Session
             ScopeIdentity = outerScopeIdentity
         End Try
         For i = 0 To args.Count - 1
-            If Not args(i).IsOutput Then Continue For
-            Dim declared = proc.Parameters.First(Function(p) p.Name.Equals(args(i).Name, StringComparison.OrdinalIgnoreCase))
+            Dim arg = args(i)
+            If Not arg.IsOutput Then Continue For
+            Dim declared = proc.Parameters.First(Function(p) p.Name.Equals(arg.Name, StringComparison.OrdinalIgnoreCase))
             Dim column = If(ColumnInfo.FromDeclared(declared.Name, declared.Type), ColumnInfo.FromValues(declared.Name, {vars(declared.Name)}))
             args(i).Value = column.Convert(vars(declared.Name))
             w.U8(&HAC) : w.U16(i) : w.BVarChar(declared.Name) : w.U8(1) : w.I32(0) : w.U16(9)
