@@ -7,10 +7,12 @@ Imports F = DevExpress.PelvoVik.MSSQLDBHelperF
 Public Class HelperFTests
     Implements IDisposable
 
+    Private ReadOnly cs As String
     Private ReadOnly f As MSSQLDBHelperF
 
     Public Sub New(server As StandIn)
-        f = New MSSQLDBHelperF(server.ConnectionString)
+        cs = server.ConnectionString
+        f = New MSSQLDBHelperF(cs)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -45,6 +47,18 @@ Public Class HelperFTests
         f.ds_Delete("F32", "Id", 2)
         f.ds_Commit()
         Assert.Equal({"pen"}, f.ds_Select("SELECT Name FROM F32").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+    End Sub
+
+    <Fact>
+    Public Sub CloseEndsAPendingTransaction()
+        MakeItems("F32c")
+        f.ds_BeginTransaction()
+        f.ds_Delete("F32c", "Id", 1)
+        f.Close()
+        Dim other As New MSSQLDBHelperF(cs)
+        Assert.Equal(1, other.ds_Delete("F32c", "Id", 2))
+        Assert.Equal(1, other.ds_Count("F32c", ""))
+        other.Close()
     End Sub
 
     <Fact>
