@@ -62,14 +62,16 @@ Public Class HelperETests
     Public Sub RetriesAStatementThatMeetsALock()
         DB.Execute("CREATE TABLE E19 (Name NVARCHAR(50))")
         DB.ClearHistory()
+        Dim locked As New ManualResetEventSlim()
         Dim holder As New Thread(Sub()
                                      DB.Begin()
                                      DB.Execute("INSERT INTO E19 VALUES ('first')")
-                                     Thread.Sleep(1800)
+                                     locked.Set()
+                                     Thread.Sleep(1500)
                                      DB.Commit()
                                  End Sub)
         holder.Start()
-        Thread.Sleep(300)
+        locked.Wait()
         Dim oldDelay = DB.RetryDelayMs
         DB.RetryDelayMs = 50
         Try
