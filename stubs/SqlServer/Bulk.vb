@@ -20,11 +20,11 @@ Partial Public Class Session
             WriteResult(New List(Of ColumnInfo) From {trancount}, New List(Of Object()) From {New Object() {If(InTransaction(), 1L, 0L)}}, w)
             w.Done(TdsWriter.TokenDone, TdsWriter.DoneCount, &HC1, 1)
             Dim text As New SqlText($"SELECT * FROM [{table}] LIMIT 0")
-            Execute(text, text.Masked, NewVariables(), w)
+            Dim names As New QueryResult()
+            Execute(text, text.Masked, NewVariables(), Nothing, names)
+            WriteResult(names.Columns, names.Rows, w)
             w.Done(TdsWriter.TokenDone, 0, &HC1, 0)
             If m.Groups(2).Success Then
-                Dim names As New QueryResult()
-                Execute(text, text.Masked, NewVariables(), Nothing, names)
                 Dim collations = {New ColumnInfo With {.Name = "colid", .Kind = SqlKind.Int}, New ColumnInfo With {.Name = "name", .Kind = SqlKind.NVarChar},
                                   New ColumnInfo With {.Name = "tds_collation_100", .Kind = SqlKind.VarBinary}, New ColumnInfo With {.Name = "collation_name", .Kind = SqlKind.NVarChar}}.ToList()
                 Dim rows = names.Columns.Select(Function(c, i) New Object() {CLng(i + 1), c.Name, If(c.Kind = SqlKind.NVarChar, ColumnInfo.Collation, Nothing), DBNull.Value}).ToList()

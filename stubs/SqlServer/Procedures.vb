@@ -196,10 +196,12 @@ Partial Public Class Session
 
     ''' <summary>SELECT @a = x, @b = y [FROM ...]: the variables take the values of the last row.</summary>
     Private Sub AssignFromSelect(text As SqlText, rest As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
-        Dim flat = Regex.Replace(rest, "\([^()]*\)", Function(x) New String(" "c, x.Length))
-        While flat.Contains("(")
+        ' Blank out parenthesised parts, innermost first, so that only a top-level FROM is found.
+        Dim flat = rest, previous As String
+        Do
+            previous = flat
             flat = Regex.Replace(flat, "\([^()]*\)", Function(x) New String(" "c, x.Length))
-        End While
+        Loop While flat <> previous
         Dim from = Regex.Match(flat, "\sFROM\s", RegexOptions.IgnoreCase)
         Dim list = If(from.Success, rest.Substring(0, from.Index), rest)
         Dim names As New List(Of String), expressions As New List(Of String)
