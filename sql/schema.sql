@@ -761,30 +761,7 @@ CREATE OR ALTER PROCEDURE dbo.prs_aipsSerialsActivatedUpd2
 AS
 BEGIN
     SET NOCOUNT ON;
-    UPDATE dbo.aipsSerials SET Activated = 1, ActivatedOn = GETDATE(),
-        A = @A,
-        ID = @ID,
-        IDT = @IDT,
-        PC = @PC,
-        US = @US,
-        SYSFAM = @SYSFAM,
-        SYSMFR = @SYSMFR,
-        SYSPRO = @SYSPRO,
-        SYSSKU = @SYSSKU,
-        SYSVER = @SYSVER,
-        OSF = @OSF,
-        OSP = @OSP,
-        OSV = @OSV,
-        LCDN = @LCDN,
-        Latitude = @Latitude,
-        Longitude = @Longitude,
-        Altitude = @Altitude,
-        LocAddress = @LocAddress,
-        LocAddressUserName = @LocAddressUserName,
-        LocAddressUserPhone = @LocAddressUserPhone,
-        LocType = @LocType
-    WHERE AG = @AG AND Serial = @S;
-    SELECT * FROM dbo.aipsSerials WHERE AG = @AG AND Serial = @S;
+    EXEC dbo.prs_aipsSerialsActivatedUpd @AG, @A, @S, @ID, @IDT, @PC, @US, @SYSFAM, @SYSMFR, @SYSPRO, @SYSSKU, @SYSVER, @OSF, @OSP, @OSV, @LCDN, @Latitude, @Longitude, @Altitude, @LocAddress, @LocAddressUserName, @LocAddressUserPhone, @LocType;
 END
 GO
 
