@@ -296,11 +296,6 @@ Partial Public NotInheritable Class DbTransactionHelper
         _transaction = transaction
     End Sub
 
-    Public Async Function ExecuteAsync(sql As String, ParamArray parameters As SqlParameter()) As Task(Of Integer)
-        Dim cmd = MSSQLDBHelperD.CreateCommand(_connection, _transaction, sql, CommandType.Text, parameters)
-        Return Await cmd.ExecuteNonQueryAsync()
-    End Function
-
     Public Async Function ProcedureExecuteAsync(procedureName As String, ParamArray parameters As SqlParameter()) As Task(Of Integer)
         Dim cmd = MSSQLDBHelperD.CreateCommand(_connection, _transaction, procedureName, CommandType.StoredProcedure, parameters)
         Return Await cmd.ExecuteNonQueryAsync()

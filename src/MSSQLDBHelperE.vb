@@ -206,7 +206,13 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
                                                   If ownConn Then conn.Open()
 
-                                                  Dim result = body(cmd)
+                                                  Dim result As T
+                                                  Try
+                                                      result = body(cmd)
+                                                  Finally
+                                                      ' Parameters chhod do, taaki agla try ya agla run unhe phir add kar sake
+                                                      cmd.Parameters.Clear()
+                                                  End Try
 
                                                   sw.Stop()
                                                   LogSql(sql, params, sw.ElapsedMilliseconds, True, Nothing)
@@ -901,7 +907,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         Try
             For Each stmt In stmts
                 If Not String.IsNullOrWhiteSpace(stmt) Then
-                    total += Execute(stmt)
+                    total += Math.Max(Execute(stmt), 0)
                 End If
             Next
             If useTransaction Then Commit()

@@ -53,6 +53,7 @@ Public Class HelperDTests
         Await d.ExecuteAsync("CREATE TABLE D14 (Name NVARCHAR(50))")
         Await d.InTransactionAsync(Async Function(tx)
                                        Await tx.ExecuteAsync("INSERT INTO D14 VALUES (@N)", MSSQLDBHelperD.P("@N", "kept"))
+                                       Await tx.ExecuteAsync("INSERT INTO D14 VALUES ('kept without parameters')")
                                    End Function)
         Await d.RunTransactionAsync(Async Function(dialect)
                                         Await dialect.ExecuteAsync("INSERT INTO D14 VALUES (@N)", MSSQLDBHelperD.P("@N", "kept too"))
@@ -68,7 +69,7 @@ Public Class HelperDTests
                                                  Throw New InvalidOperationException()
                                              End Function))
         Dim names = (Await d.QueryAsync("SELECT Name FROM D14 ORDER BY Name")).Rows.Cast(Of DataRow)().Select(Function(r) r(0))
-        Assert.Equal({"kept", "kept too"}, names)
+        Assert.Equal({"kept", "kept too", "kept without parameters"}, names)
     End Function
 
 End Class

@@ -75,12 +75,12 @@ Public Class HelperETests
         Dim oldDelay = DB.RetryDelayMs
         DB.RetryDelayMs = 50
         Try
-            Assert.Equal(1, DB.Execute("INSERT INTO E19 VALUES ('second')"))
+            Assert.Equal(1, DB.Execute("INSERT INTO E19 VALUES (@N)", DB.P("@N", "second")))
         Finally
             DB.RetryDelayMs = oldDelay
             holder.Join()
         End Try
-        Dim tries = DB.SqlHistory.Where(Function(e) e.Sql = "INSERT INTO E19 VALUES ('second')").ToList()
+        Dim tries = DB.SqlHistory.Where(Function(e) e.Sql = "INSERT INTO E19 VALUES (@N)").ToList()
         Assert.False(tries(0).Success)
         Assert.True(tries.Last().Success)
         Assert.Equal(2, DB.Value(Of Integer)("SELECT COUNT(*) FROM E19"))
@@ -173,7 +173,7 @@ Public Class HelperETests
 
     <Fact>
     Public Sub RunsScripts()
-        Assert.Equal(1, DB.RunScript("CREATE TABLE E27 (Name NVARCHAR(50))" & vbLf & "GO" & vbLf & "INSERT INTO E27 VALUES ('a');" & vbCrLf & " go " & vbCrLf & "INSERT INTO E27 VALUES ('b')"))
+        Assert.Equal(2, DB.RunScript("CREATE TABLE E27 (Name NVARCHAR(50))" & vbLf & "GO" & vbLf & "INSERT INTO E27 VALUES ('a');" & vbCrLf & " go " & vbCrLf & "INSERT INTO E27 VALUES ('b')"))
         Dim file = Path.GetTempFileName()
         IO.File.WriteAllText(file, "INSERT INTO E27 VALUES ('c')" & vbLf & "GO" & vbLf & "INSERT INTO Missing VALUES (1)")
         Assert.StartsWith("DB.RunScript Error: ", Assert.Throws(Of Exception)(Sub() DB.RunScriptFile(file)).Message)
@@ -186,6 +186,7 @@ Public Class HelperETests
         MakeStock("E29")
         Dim q = DB.From("E29").Select("Name").Where("Qty >= @Q", DB.P("@Q", 3)).OrderBy("Name")
         Assert.Equal({"cap", "pen"}, q.ToTable().Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+        Assert.Equal(2, q.Execute().Rows.Count)
         Assert.Equal(2, DB.Query.From("E29").Where("Qty > 0").Execute().Rows.Count)
     End Sub
 
