@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports DevExpress.PelvoVik
 Imports Xunit
 Imports DB = DevExpress.PelvoVik.MSSQLDBHelperE
@@ -67,6 +68,31 @@ Public Class CatalogTests
         Assert.Equal(1L, DB.InsertAndGetId("C28", New Dictionary(Of String, Object) From {{"Name", "a"}}))
         Assert.Equal(2L, DB.InsertAndGetId("C28", New Dictionary(Of String, Object) From {{"Name", "b"}}))
         Assert.Equal(DBNull.Value, DB.GetLastIdentity())
+        DB.Begin()
+        DB.Exec("INSERT INTO C28 (Name) VALUES ('c')")
+        Assert.Equal(3L, DB.GetLastIdentity())
+        DB.Commit()
+        ' A write that waits for another session's open transaction shows who blocks it.
+        Dim locked As New ManualResetEventSlim(), release As New ManualResetEventSlim()
+        Dim holder As New Thread(Sub()
+                                     DB.Begin()
+                                     DB.Execute("INSERT INTO C28 (Name) VALUES ('held')")
+                                     locked.Set()
+                                     release.Wait(5000)
+                                     DB.Commit()
+                                 End Sub)
+        holder.Start()
+        locked.Wait()
+        Dim waiter = Task.Run(Function() DB.Execute("INSERT INTO C28 (Name) VALUES ('waits')"))
+        Dim blocked As DataTable
+        Do
+            blocked = DB.GetBlockingSessions()
+        Loop Until blocked.Rows.Count > 0 OrElse waiter.IsCompleted
+        release.Set()
+        holder.Join()
+        Assert.Equal(1, waiter.Result)
+        Assert.Equal("LCK_M_X", blocked.Rows(0)("wait_type"))
+        Assert.NotEqual(blocked.Rows(0)("session_id"), blocked.Rows(0)("blocking_session_id"))
         DB.ConnectionString = "Server=127.0.0.1,1;Connect Timeout=1"
         Assert.False(DB.Ping())
     End Sub
@@ -77,6 +103,7 @@ Public Class CatalogTests
         DB.Execute("CREATE VIEW C43View AS SELECT Name FROM C43")
         DB.Execute("CREATE TABLE C43Line (C43Id INT REFERENCES C43 (Id), Line INT, PRIMARY KEY (C43Id, Line))")
         DB.Execute("CREATE PROCEDURE C43Proc AS SELECT 1")
+        DB.Execute("CREATE FUNCTION dbo.C43Twice (@n INT) RETURNS INT AS BEGIN RETURN @n * 2 END")
         Dim names = Function(dt As DataTable) dt.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToList()
         Dim tables = names(Await Q.GetTablesAsync(cs))
         Assert.Contains("C43", tables)
@@ -84,11 +111,12 @@ Public Class CatalogTests
         Assert.Equal(tables.OrderBy(Function(t) t, StringComparer.OrdinalIgnoreCase), tables)
         Assert.Contains("C43View", names(Await Q.GetViewsAsync(cs)))
         Assert.Contains("C43Proc", names(Await Q.GetProceduresAsync(cs)))
-        Assert.Empty((Await Q.GetFunctionsAsync(cs)).Rows)
+        Assert.DoesNotContain("C43Twice", names(Await Q.GetProceduresAsync(cs)))
+        Assert.Equal({"C43Twice"}, names(Await Q.GetFunctionsAsync(cs)))
         Assert.Equal({"Id", "Name", "Note", "Made", "Ok"}, names(Await Q.GetColumnsAsync(cs, "C43")))
         Assert.Equal({"C43Id", "Line"}, names(Await Q.GetPrimaryKeysAsync(cs, "C43Line")).OrderBy(Function(c) c))
         Assert.Equal({"Id"}, names(Await Q.GetPrimaryKeysAsync(cs, "C43")))
-        Assert.Equal("Id", Await Q.GetIdentityColumnAsync(cs, "C43"))
+        Assert.Equal("Id", Await Q.GetIdentityColumnAsync(cs, "c43"))
         Assert.Equal("", Await Q.GetIdentityColumnAsync(cs, "C43Line"))
     End Function
 

@@ -64,6 +64,7 @@ Public Class DataClassTests
         Assert.Equal(1, Rows(mx.prs_aipsMailsIfExistsUserName("U47")).Count)
         Assert.Equal(0, Rows(mx.prs_aipsMailsIfExistsEmailAddress("nobody@x")).Count)
         Dim pk = Rows(mx.prs_aipsMailsFindByEmail("c47@x"))(0)("PK_aipsMails").ToString()
+        Assert.Equal(201, Assert.Throws(Of SqlClient.SqlException)(Function() mx.prs_aipsMailsFindByEmail(Nothing)).Number)
         Assert.Equal("c47@x", Rows(mx.prs_aipsMailsFindByPK(pk))(0)("Email"))
         Assert.Equal("c47@x", Rows(mx.prs_aipsAdminMyMails("a47@x"))(0)("Email"))
         mx.prs_aipsMailsStatusUpd(pk, "Active", "ok")

@@ -117,7 +117,7 @@ Public Class HelperFTests
         Assert.Equal({5, 3}, {f.ds_Max("F35", "Qty", ""), f.ds_Min("F35", "Qty", "")})
         Assert.Equal(8D, f.ds_Sum("F35", "Qty", ""))
         Assert.Equal(0D, f.ds_Sum("F35", "Qty", "Id = 9"))
-        Assert.Equal(4D, f.ds_Avg("F35", "Qty", ""))
+        Assert.Equal(1D, f.ds_Avg("F35", "Id", ""))
         Assert.Equal(2, f.ds_DistinctCount("F35", "Qty", "Qty > 0"))
     End Function
 
@@ -152,6 +152,9 @@ Public Class HelperFTests
         Assert.InRange(f.ServerUTCDate(), Date.UtcNow.AddMinutes(-1), Date.UtcNow.AddMinutes(1))
         f.ds_ExecuteSQL("INSERT INTO F39 (Name) VALUES ('a'); INSERT INTO F39 (Name) VALUES ('b')")
         Assert.Equal(2, f.ds_Identity())
+        Assert.Equal(2, f.ds_ScopeIdentity())
+        f.ds_Insert("F39", F.P("Name", "c"))
+        Assert.Equal({3, 2}, {f.ds_Identity(), f.ds_ScopeIdentity()})
         Dim calls = 0
         Assert.Equal(7, f.Retry(Function()
                                     calls += 1

@@ -17,6 +17,7 @@ Partial Public Class Session
         conn.CreateFunction("SERVERVERSION", Function() "SQL Server stand-in (stubs/SqlServer) on SQLite " & conn.ServerVersion, isDeterministic:=False)
         conn.CreateFunction("DATA_TYPE_NAME", Function(declared As String) DataTypeName(declared))
         conn.CreateFunction("CHAR_LENGTH", Function(declared As String) CharLength(declared))
+        conn.CreateFunction("ROUTINE_TYPE", Function(definition As String) If(Regex.IsMatch(definition, "^\s*(CREATE(\s+OR\s+ALTER)?|ALTER)\s+FUNCTION\b", RegexOptions.IgnoreCase), "FUNCTION", "PROCEDURE"))
         ' An object's id is its kind and name: U:table, V:view, P:procedure, PK:table, F:table:n.
         conn.CreateFunction("OBJECT_ID", Function(name As String) ObjectId(conn, name), isDeterministic:=False)
         conn.CreateFunction("OBJECT_NAME", Function(id As String) If(id Is Nothing, Nothing, id.Split(":"c)(1).ToString()))
@@ -43,7 +44,7 @@ CREATE TEMP VIEW INFORMATION_SCHEMA_COLUMNS AS SELECT 'dbo' AS TABLE_SCHEMA, m.n
   c.cid + 1 AS ORDINAL_POSITION, c.dflt_value AS COLUMN_DEFAULT, CASE WHEN c.""notnull"" OR c.pk > 0 THEN 'NO' ELSE 'YES' END AS IS_NULLABLE,
   DATA_TYPE_NAME(c.type) AS DATA_TYPE, CHAR_LENGTH(c.type) AS CHARACTER_MAXIMUM_LENGTH
   FROM main.sqlite_master m JOIN pragma_table_info(m.name) c WHERE {UserTables};
-CREATE TEMP VIEW INFORMATION_SCHEMA_ROUTINES AS SELECT 'dbo' AS ROUTINE_SCHEMA, name COLLATE NOCASE AS ROUTINE_NAME, 'PROCEDURE' AS ROUTINE_TYPE,
+CREATE TEMP VIEW INFORMATION_SCHEMA_ROUTINES AS SELECT 'dbo' AS ROUTINE_SCHEMA, name COLLATE NOCASE AS ROUTINE_NAME, ROUTINE_TYPE(definition) AS ROUTINE_TYPE,
   definition AS ROUTINE_DEFINITION FROM main.__procedures;
 CREATE TEMP VIEW INFORMATION_SCHEMA_KEY_COLUMN_USAGE AS
   SELECT 'dbo' AS CONSTRAINT_SCHEMA, 'PK_' || m.name AS CONSTRAINT_NAME, 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, c.name AS COLUMN_NAME, c.pk AS ORDINAL_POSITION
@@ -89,6 +90,8 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
     Private Function TranslateCatalog(s As String) As String
         s = Regex.Replace(s, "\bINFORMATION_SCHEMA\.(\w+)", "INFORMATION_SCHEMA_$1", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\bsys\.(\w+)", "SYS_$1", RegexOptions.IgnoreCase)
+        ' Object names compare without regard to case.
+        s = Regex.Replace(s, "\bOBJECT_NAME\s*\(([^()]*)\)", "(OBJECT_NAME($1) COLLATE NOCASE)", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "@@VERSION\b", "SERVERVERSION()", RegexOptions.IgnoreCase)
         Return Regex.Replace(s, "@@SERVERNAME\b", "SERVERNAME()", RegexOptions.IgnoreCase)
     End Function
@@ -109,7 +112,13 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
                 cmd.CommandText = "INSERT INTO temp.SYS_DM_EXEC_SESSIONS VALUES ($id, $login, $host, $program, $status, 1)"
                 cmd.ExecuteNonQuery()
                 If s.Running Then
-                    cmd.CommandText = "INSERT INTO temp.SYS_DM_EXEC_REQUESTS VALUES ($id, 0, NULL, 0, '')"
+                    ' A request that waits for a lock is blocked by the session whose open transaction holds it.
+                    Dim since = s._waitingSince
+                    Dim blocker = If(since = 0, Nothing, Sessions.Values.FirstOrDefault(Function(o) o IsNot s AndAlso o._transaction <> 0))
+                    cmd.Parameters.AddWithValue("$blocking", If(blocker Is Nothing, 0, blocker.Id))
+                    cmd.Parameters.AddWithValue("$type", If(blocker Is Nothing, DBNull.Value, "LCK_M_X"))
+                    cmd.Parameters.AddWithValue("$time", If(blocker Is Nothing, 0L, (Date.UtcNow.Ticks - since) \ TimeSpan.TicksPerMillisecond))
+                    cmd.CommandText = "INSERT INTO temp.SYS_DM_EXEC_REQUESTS VALUES ($id, $blocking, $type, $time, '')"
                     cmd.ExecuteNonQuery()
                 End If
             Next

@@ -30,7 +30,7 @@ Partial Public Class Session
     End Function
 
     Private Shared Function Parse(text As SqlText) As Procedure
-        Dim m = Regex.Match(text.Masked, "^\s*(?:CREATE(?:\s+OR\s+ALTER)?|ALTER)\s+PROC(?:EDURE)?\s+(\x02\d+\x02|[\w.]+)(.*?)\bAS\b(.*)$", Opts)
+        Dim m = Regex.Match(text.Masked, "^\s*(?:CREATE(?:\s+OR\s+ALTER)?|ALTER)\s+(?:PROC(?:EDURE)?|FUNCTION)\s+(\x02\d+\x02|[\w.]+)(.*?)(?:\bRETURNS\b.*?)?\bAS\b(.*)$", Opts)
         If Not m.Success Then Throw New SqlError(102, "Incorrect syntax near 'PROCEDURE'.")
         Dim proc As New Procedure With {.Text = text}
         proc.Name = Regex.Replace(text.Unmask(m.Groups(1).Value).Replace("[", "").Replace("]", ""), "^dbo\.", "", RegexOptions.IgnoreCase)

@@ -1,5 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Microsoft.Data.Sqlite
 
@@ -24,9 +25,21 @@ Partial Public Class Session
     Private ReadOnly _dbPath As String
     Private Db As SqliteConnection
     Private NoCount As Boolean
-    ''' <summary>The key of the last row inserted in the running batch or procedure (SCOPE_IDENTITY()).</summary>
+    ''' <summary>
+    ''' The key of the last row inserted in the current scope (SCOPE_IDENTITY()): the session's plain
+    ''' batches share one, while sp_executesql and procedures each have their own.
+    ''' </summary>
     Private ScopeIdentity As Long?
     Private _transaction As Long
+    ''' <summary>When the running request began to wait for a lock (UTC ticks), 0 while it waits for nothing.</summary>
+    Private _waitingSince As Long
+
+    ''' <summary>SQLite's busy handler: called while a statement finds the database locked.</summary>
+    Private Delegate Function BusyHandler(arg As IntPtr, count As Integer) As Integer
+    <DllImport("e_sqlite3")>
+    Private Shared Function sqlite3_busy_handler(db As IntPtr, handler As BusyHandler, arg As IntPtr) As Integer
+    End Function
+    Private _onBusy As BusyHandler
 
     Public Sub New(client As TcpClient, dbPath As String)
         _client = client
@@ -57,6 +70,7 @@ Partial Public Class Session
                     End Select
                 Finally
                     Running = False
+                    _waitingSince = 0
                 End Try
             Loop
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is SocketException
@@ -76,6 +90,12 @@ Partial Public Class Session
         conn.CreateFunction("SCOPE_IDENTITY", Function() ScopeIdentity, isDeterministic:=False)
         conn.CreateFunction("NEWID", Function() Guid.NewGuid().ToString("D").ToUpperInvariant(), isDeterministic:=False)
         RegisterServerFunctions(conn)
+        ' Notes when a statement starts to wait for a lock; returning 0 leaves the retrying to Microsoft.Data.Sqlite.
+        _onBusy = Function(arg, count)
+                      If _waitingSince = 0 Then _waitingSince = Date.UtcNow.Ticks
+                      Return 0
+                  End Function
+        sqlite3_busy_handler(conn.Handle.DangerousGetHandle(), _onBusy, IntPtr.Zero)
         Return conn
     End Function
 
@@ -130,6 +150,7 @@ Partial Public Class Session
     ''' <summary>A pooled connection's reset: what a closed connection left open is rolled back.</summary>
     Private Sub ResetConnection(keepTransaction As Boolean)
         NoCount = False
+        ScopeIdentity = Nothing
         If Not keepTransaction AndAlso InTransaction() Then
             Exec("ROLLBACK")
             _transaction = 0
@@ -201,9 +222,11 @@ Partial Public Class Session
         Dim args As New List(Of RpcArgument)
         While Not r.AtEnd AndAlso r.Data(r.Position) <> &H80 AndAlso r.Data(r.Position) <> &HFF
             Dim arg As New RpcArgument With {.Name = r.BVarChar().TrimEnd()}
-            arg.IsOutput = (r.U8() And 1) = 1
+            Dim flags = r.U8()
+            arg.IsOutput = (flags And 1) = 1
             arg.Value = ColumnInfo.ReadTypedValue(r)
-            args.Add(arg)
+            ' An argument sent with the default-value bit is left out: the procedure's default applies.
+            If (flags And 2) = 0 Then args.Add(arg)
         End While
         Dim w = Response(status)
         If name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
@@ -211,11 +234,14 @@ Partial Public Class Session
             For Each a In args.Skip(2)
                 vars(a.Name) = a.Value
             Next
+            Dim outerScopeIdentity = ScopeIdentity
+            ScopeIdentity = Nothing
             Guarded(w, TdsWriter.TokenDoneProc, "", Sub()
                                                           RunBatch(CStr(args(0).Value), vars, w, TdsWriter.TokenDoneInProc)
                                                           w.ReturnStatus(0)
                                                           w.Done(TdsWriter.TokenDoneProc, 0, 0, 0)
                                                       End Sub)
+            ScopeIdentity = outerScopeIdentity
         Else
             Guarded(w, TdsWriter.TokenDoneProc, ProcedureName(name), Sub() RunProcedure(name, args, w))
         End If

@@ -85,12 +85,11 @@ Partial Public Class Session
     ''' <summary>Runs each statement of a batch (split on semicolons), each ending in its DONE token.</summary>
     Private Sub RunBatch(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
         Dim text As New SqlText(sql)
-        If Regex.IsMatch(text.Masked, "^\s*(CREATE(\s+OR\s+ALTER)?|ALTER)\s+PROC(EDURE)?\b", RegexOptions.IgnoreCase) Then
+        If Regex.IsMatch(text.Masked, "^\s*(CREATE(\s+OR\s+ALTER)?|ALTER)\s+(PROC(EDURE)?|FUNCTION)\b", RegexOptions.IgnoreCase) Then
             CreateProcedure(text)
             w.Done(doneToken, 0, 0, 0)
             Return
         End If
-        ScopeIdentity = Nothing
         RunStatements(text, text.Masked, vars, w, doneToken)
     End Sub
 
@@ -135,6 +134,9 @@ Partial Public Class Session
         ' String concatenation next to a string literal.
         s = Regex.Replace(s, "(\x01\d+\x01)\s*\+", "$1 ||")
         s = Regex.Replace(s, "\+\s*(\x01\d+\x01)", "|| $1")
+        ' AVG of an int column is an int, cut towards zero, as SQL Server's is.
+        Dim statement = s
+        s = Regex.Replace(s, "\bAVG\s*\(\s*(?:\w+\.)?(\w+)\s*\)", Function(x) If(IsIntColumn(statement, x.Groups(1).Value), "CAST(" & x.Value & " AS INTEGER)", x.Value), opts)
         s = Regex.Replace(s, "\bOFFSET\s+(\S+)\s+ROWS?\s+FETCH\s+(?:NEXT|FIRST)\s+(\S+)\s+ROWS?\s+ONLY", "LIMIT $2 OFFSET $1", opts)
         Dim top = Regex.Match(s, "^(SELECT\s+(?:DISTINCT\s+)?)TOP\s*\(?\s*(\d+|@\w+)\s*\)?", opts)
         If top.Success Then s = top.Groups(1).Value & s.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
@@ -152,11 +154,25 @@ Partial Public Class Session
         Return TranslateCatalog(s)
     End Function
 
+    ''' <summary>True where a table that the statement reads declares the column as an integer type.</summary>
+    Private Function IsIntColumn(statement As String, column As String) As Boolean
+        For Each t In Regex.Matches(statement, "\b(?:FROM|JOIN)\s+(\w+)", RegexOptions.IgnoreCase).Cast(Of Match)()
+            Using cmd = Db.CreateCommand()
+                cmd.CommandText = "SELECT type FROM pragma_table_info($table) WHERE name = $column COLLATE NOCASE"
+                cmd.Parameters.AddWithValue("$table", t.Groups(1).Value)
+                cmd.Parameters.AddWithValue("$column", column)
+                If Regex.IsMatch(If(TryCast(cmd.ExecuteScalar(), String), ""), "^\w*INT(EGER)?\b", RegexOptions.IgnoreCase) Then Return True
+            End Using
+        Next
+        Return False
+    End Function
+
     ''' <summary>
     ''' Runs one translated statement with the variables it names; a result set goes out as
     ''' COLMETADATA and ROW tokens, or into captured. Returns the rows it read or changed.
     ''' </summary>
     Private Function Execute(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, Optional captured As QueryResult = Nothing) As Long
+        _waitingSince = 0
         RefreshLiveViews(statement)
         Using cmd = Db.CreateCommand()
             cmd.CommandTimeout = 1
