@@ -38,6 +38,14 @@ Public Class CatalogTests
         Dim d As New MSSQLDBHelperD(cs)
         Assert.Equal("[{""Name"":""c""}]", Await d.JsonAsync("SELECT Name FROM C13 WHERE Ok = @Ok FOR JSON PATH", MSSQLDBHelperD.P("@Ok", False)))
         Assert.Equal("<row><Id>1</Id></row><row><Id>2</Id></row>", Await d.XmlAsync("SELECT Id FROM C13 FOR XML PATH"))
+        Assert.Equal("[{""Id"":1,""Name"":""a<b""},{""Id"":2,""Name"":""c""}]", Await d.JsonAsync("SELECT Id, Name FROM C13 ORDER BY Id FOR JSON AUTO"))
+        Assert.Equal("{""Name"":""c"",""Note"":null}", Await d.JsonAsync("SELECT Name, Note FROM C13 WHERE Id = 2 FOR JSON AUTO, INCLUDE_NULL_VALUES, WITHOUT_ARRAY_WRAPPER"))
+        Assert.Equal("{""items"":[{""Id"":1},{""Id"":2}]}", Await d.JsonAsync("SELECT Id FROM C13 FOR JSON PATH, ROOT('items')"))
+        Assert.Equal("<row Id=""1""/><row Id=""2""/>", Await d.XmlAsync("SELECT Id, Note FROM C13 FOR XML RAW"))
+        Assert.Equal("<items><item Name=""a&lt;b""/></items>", Await d.XmlAsync("SELECT Name FROM C13 WHERE Id = 1 FOR XML RAW('item'), ROOT('items')"))
+        Assert.Equal("<t Id=""2""/>", Await d.XmlAsync("SELECT Id FROM C13 t WHERE Id = 2 FOR XML AUTO"))
+        Assert.Equal("<C13><Id>2</Id><Name>c</Name></C13>", Await d.XmlAsync("SELECT Id, Name FROM C13 WHERE Id = 2 FOR XML AUTO, ELEMENTS"))
+        Assert.Contains("EXPLICIT", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() d.XmlAsync("SELECT Id FROM C13 FOR XML EXPLICIT"))).Message)
     End Function
 
     <Fact>

@@ -57,6 +57,20 @@ END")
     End Function
 
     <Fact>
+    Public Async Function HelperB_RunsStatementsWrittenWithoutSemicolons() As Task
+        Dim b As New MSSQLDBHelperB(cs)
+        Await b.ExecuteText("CREATE TABLE P6Fruit (Name NVARCHAR(20), Qty INT)")
+        Await b.ExecuteText("CREATE TABLE P6Big (Name NVARCHAR(20))")
+        Assert.Equal(2, Await b.ExecuteText("INSERT INTO P6Fruit VALUES ('kiwi', 3)" & vbCrLf & "INSERT INTO P6Fruit VALUES ('fig', 5)"))
+        Assert.Equal(1, Await b.ExecuteText("UPDATE P6Fruit" & vbCrLf & "SET Qty = Qty + 1" & vbCrLf & "WHERE Name = 'kiwi'"))
+        Assert.Equal(2, Await b.ExecuteText("INSERT INTO P6Big (Name)" & vbLf & "SELECT Name FROM P6Fruit WHERE Qty > 3"))
+        Assert.Equal(2, (Await b.SelectText("SELECT Name FROM P6Fruit" & vbLf & "UNION" & vbLf & "SELECT Name FROM P6Big")).Rows.Count)
+        Await b.ExecuteText("CREATE PROCEDURE P6AtLeast @Min INT AS BEGIN" & vbCrLf & "SET NOCOUNT ON" & vbCrLf & "DECLARE @m INT" & vbCrLf &
+                            "SET @m = @Min" & vbCrLf & "SELECT Name FROM P6Fruit WHERE Qty >= @m ORDER BY Name" & vbCrLf & "END")
+        Assert.Equal({"fig", "kiwi"}, (Await b.SelectSP("P6AtLeast", MSSQLDBHelperB.P("@Min", 4))).Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+    End Function
+
+    <Fact>
     Public Async Function HelperD_RunsProceduresWithOutAndReturnValue() As Task
         MakeProcedures("P12")
         Dim d As New MSSQLDBHelperD(cs)

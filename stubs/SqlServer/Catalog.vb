@@ -126,32 +126,59 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
     End Sub
 
     ''' <summary>
-    ''' SELECT ... FOR JSON PATH and FOR XML PATH[('row')][, ROOT('name')]: the rows as one JSON
-    ''' array of objects, or as one element a row with a child a column, in one column of one row.
-    ''' NULL columns are left out, as SQL Server leaves them out.
+    ''' SELECT ... FOR JSON PATH or AUTO [, ROOT('name')] [, WITHOUT_ARRAY_WRAPPER] [, INCLUDE_NULL_VALUES]
+    ''' and FOR XML PATH[('row')], RAW[('row')] or AUTO [, ROOT('name')] [, ELEMENTS]: the rows as one
+    ''' JSON array of objects, or as one XML element a row, in one column of one row. PATH and ELEMENTS
+    ''' give a child element a column, RAW and AUTO an attribute; AUTO, on one table, names the rows
+    ''' after the table or its alias. NULL columns are left out, as SQL Server leaves them out. Any other
+    ''' mode or option is refused.
     ''' </summary>
     Private Function RunForClause(text As SqlText, statement As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer) As Boolean
-        Dim m = Regex.Match(statement, "\s+FOR\s+(JSON|XML)\s+PATH\b\s*(?:\(\s*(\x01\d+\x01)\s*\))?(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim m = Regex.Match(statement, "\s+FOR\s+(JSON|XML)\s+(\w+)\s*(?:\(\s*(\x01\d+\x01)\s*\))?(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If Not m.Success Then Return False
-        Dim result As New QueryResult()
-        Execute(text, Translate(statement.Substring(0, m.Index)), vars, Nothing, result)
-        Dim rows = result.Rows.Select(Function(r) result.Columns.Select(Function(c, i) (c.Name, c.Convert(r(i)))).Where(Function(x) x.Item2 IsNot DBNull.Value).ToList()).ToList()
-        Dim output As String
         Dim isJson = m.Groups(1).Value.Equals("JSON", StringComparison.OrdinalIgnoreCase)
+        Dim refuse = Function(what As String) New SqlError(102, $"Incorrect syntax near '{what}': the stand-in takes no FOR {m.Groups(1).Value.ToUpperInvariant()} {what}.")
+        Dim mode = m.Groups(2).Value.ToUpperInvariant()
+        If Not If(isJson, {"PATH", "AUTO"}, {"PATH", "RAW", "AUTO"}).Contains(mode) Then Throw refuse(m.Groups(2).Value)
+        Dim query = statement.Substring(0, m.Index)
+        If mode = "AUTO" AndAlso Regex.IsMatch(OuterLevel(query), "\bJOIN\b", RegexOptions.IgnoreCase) Then Throw refuse("AUTO over a join")
+        Dim root As String = Nothing, elements = mode = "PATH", withoutArray = False, includeNulls = False
+        For Each part In SplitTopLevel(Regex.Replace(m.Groups(4).Value, "^\s*,", ""))
+            Dim o = Regex.Match(part.Trim(), "^(\w+)\s*(?:\(\s*(\x01\d+\x01)\s*\))?$")
+            Dim name = o.Groups(1).Value.ToUpperInvariant()
+            If Not o.Success OrElse Not If(isJson, {"ROOT", "WITHOUT_ARRAY_WRAPPER", "INCLUDE_NULL_VALUES"}, {"ROOT", "ELEMENTS"}).Contains(name) Then Throw refuse(text.Unmask(part.Trim()))
+            If name = "ROOT" Then root = If(o.Groups(2).Success, text.Literal(o.Groups(2).Value), "root")
+            elements = elements OrElse name = "ELEMENTS"
+            withoutArray = withoutArray OrElse name = "WITHOUT_ARRAY_WRAPPER"
+            includeNulls = includeNulls OrElse name = "INCLUDE_NULL_VALUES"
+        Next
+        Dim result As New QueryResult()
+        Execute(text, Translate(query), vars, Nothing, result)
+        Dim rows = result.Rows.Select(Function(r) result.Columns.Select(Function(c, i) (c.Name, c.Convert(r(i)))).Where(Function(x) includeNulls OrElse x.Item2 IsNot DBNull.Value).ToList()).ToList()
+        Dim output As String
         If isJson Then
-            output = "[" & String.Join(",", rows.Select(Function(r) "{" & String.Join(",", r.Select(Function(x) JsonString(x.Name) & ":" & JsonValue(x.Item2))) & "}")) & "]"
+            output = String.Join(",", rows.Select(Function(r) "{" & String.Join(",", r.Select(Function(x) JsonString(x.Name) & ":" & JsonValue(x.Item2))) & "}"))
+            If Not withoutArray Then output = "[" & output & "]"
+            If root IsNot Nothing Then output = "{" & JsonString(root) & ":" & output & "}"
         Else
-            Dim rowName = If(m.Groups(2).Success, text.Literal(m.Groups(2).Value), "row")
+            Dim rowName = If(m.Groups(3).Success, text.Literal(m.Groups(3).Value), "row")
+            If mode = "AUTO" Then
+                Dim from = Regex.Match(OuterLevel(query), "\bFROM\s+(\x02\d+\x02|[\w.]+)(?:\s+(?:AS\s+)?(?!(?:WHERE|GROUP|HAVING|ORDER|UNION|EXCEPT|INTERSECT|OPTION)\b)(\w+))?", RegexOptions.IgnoreCase)
+                rowName = If(from.Groups(2).Success, from.Groups(2).Value, text.Unmask(from.Groups(1).Value).Trim("["c, "]"c))
+            End If
             Dim sb As New StringBuilder()
             For Each r In rows
+                If Not elements Then
+                    sb.Append("<" & rowName & String.Concat(r.Select(Function(x) " " & x.Name & "=""" & XmlEscape(XmlText(x.Item2)).Replace("""", "&quot;") & """")) & "/>")
+                    Continue For
+                End If
                 sb.Append(If(rowName = "", "", "<" & rowName & ">"))
                 For Each x In r
                     sb.Append("<" & x.Name & ">" & XmlEscape(XmlText(x.Item2)) & "</" & x.Name & ">")
                 Next
                 sb.Append(If(rowName = "", "", "</" & rowName & ">"))
             Next
-            Dim root = Regex.Match(m.Groups(3).Value, "ROOT\s*\(\s*(\x01\d+\x01)\s*\)", RegexOptions.IgnoreCase)
-            output = If(root.Success, "<" & text.Literal(root.Groups(1).Value) & ">" & sb.ToString() & "</" & text.Literal(root.Groups(1).Value) & ">", sb.ToString())
+            output = If(root Is Nothing, sb.ToString(), "<" & root & ">" & sb.ToString() & "</" & root & ">")
         End If
         Dim column As New ColumnInfo With {.Name = If(isJson, "JSON", "XML") & "_F52E2B61-18A1-11d1-B105-00805F49916B", .Kind = SqlKind.NVarChar}
         WriteResult(New List(Of ColumnInfo) From {column}, New List(Of Object()) From {New Object() {output}}, w)
@@ -176,6 +203,7 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
     End Function
 
     Private Shared Function JsonValue(v As Object) As String
+        If v Is DBNull.Value Then Return "null"
         If TypeOf v Is Boolean Then Return If(CBool(v), "true", "false")
         If TypeOf v Is Long OrElse TypeOf v Is Double OrElse TypeOf v Is Decimal Then Return Convert.ToString(v, CultureInfo.InvariantCulture)
         Return JsonString(XmlText(v))

@@ -196,13 +196,8 @@ Partial Public Class Session
 
     ''' <summary>SELECT @a = x, @b = y [FROM ...]: the variables take the values of the last row.</summary>
     Private Sub AssignFromSelect(text As SqlText, rest As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
-        ' Blank out parenthesised parts, innermost first, so that only a top-level FROM is found.
-        Dim flat = rest, previous As String
-        Do
-            previous = flat
-            flat = Regex.Replace(flat, "\([^()]*\)", Function(x) New String(" "c, x.Length))
-        Loop While flat <> previous
-        Dim from = Regex.Match(flat, "\sFROM\s", RegexOptions.IgnoreCase)
+        ' Only a FROM at the outer level counts.
+        Dim from = Regex.Match(OuterLevel(rest), "\sFROM\s", RegexOptions.IgnoreCase)
         Dim list = If(from.Success, rest.Substring(0, from.Index), rest)
         Dim names As New List(Of String), expressions As New List(Of String)
         For Each item In SplitTopLevel(list)

@@ -82,7 +82,7 @@ Partial Public Class Session
 
 #Region "Batches and statements"
 
-    ''' <summary>Runs each statement of a batch (split on semicolons), each ending in its DONE token.</summary>
+    ''' <summary>Runs each statement of a batch, each ending in its DONE token.</summary>
     Private Sub RunBatch(sql As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer)
         Dim text As New SqlText(sql)
         If Regex.IsMatch(text.Masked, "^\s*(CREATE(\s+OR\s+ALTER)?|ALTER)\s+(PROC(EDURE)?|FUNCTION)\b", RegexOptions.IgnoreCase) Then
@@ -95,12 +95,64 @@ Partial Public Class Session
 
     ''' <summary>Runs the statements of masked text in turn; a RETURN ends them with its status.</summary>
     Private Function RunStatements(text As SqlText, masked As String, vars As Dictionary(Of String, Object), w As TdsWriter, doneToken As Integer) As Integer?
-        For Each statement In masked.Split(";"c)
+        For Each statement In SplitStatements(masked)
             If statement.Trim() = "" Then Continue For
             Dim returned = RunStatement(text, statement.Trim(), vars, w, doneToken)
             If returned.HasValue Then Return returned
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The statements of masked text. T-SQL needs no semicolons: a statement also ends where a line
+    ''' outside parentheses starts with a word that starts a statement.
+    ''' </summary>
+    Private Shared Function SplitStatements(masked As String) As List(Of String)
+        Dim statements As New List(Of String)
+        Dim start = 0, depth = 0
+        For i = 0 To masked.Length - 1
+            Select Case masked(i)
+                Case "("c : depth += 1
+                Case ")"c : depth -= 1
+                Case ";"c, ControlChars.Lf
+                    If masked(i) = ";"c OrElse (depth = 0 AndAlso StartsStatement(masked.Substring(start, i - start), masked.Substring(i + 1))) Then
+                        statements.Add(masked.Substring(start, i - start))
+                        start = i + 1
+                    End If
+            End Select
+        Next
+        statements.Add(masked.Substring(start))
+        Return statements
+    End Function
+
+    Private Shared ReadOnly StatementWords As String() = {"DECLARE", "SET", "SELECT", "INSERT", "UPDATE", "DELETE", "EXEC", "EXECUTE", "RETURN"}
+
+    ''' <summary>
+    ''' True where the next line starts a new statement: it begins with a word that starts one, and
+    ''' the word does not go on with the statement before it (SET after an UPDATE with no SET yet;
+    ''' SELECT after an INSERT or WITH with no VALUES or SELECT yet, or after UNION, EXCEPT or INTERSECT).
+    ''' </summary>
+    Private Shared Function StartsStatement(before As String, nextLine As String) As Boolean
+        Dim word = Regex.Match(nextLine, "^[ \t\r]*(\w+)").Groups(1).Value.ToUpperInvariant()
+        If Not StatementWords.Contains(word) Then Return False
+        Dim outer = OuterLevel(before)
+        Dim opts = RegexOptions.IgnoreCase
+        If word = "SET" Then Return Not (Regex.IsMatch(outer, "^\s*UPDATE\b", opts) AndAlso Not Regex.IsMatch(outer, "\bSET\b", opts))
+        If word = "SELECT" Then
+            If Regex.IsMatch(outer, "\b(UNION(\s+ALL)?|EXCEPT|INTERSECT)\s*$", opts) Then Return False
+            Return Not (Regex.IsMatch(outer, "^\s*(INSERT|WITH)\b", opts) AndAlso Not Regex.IsMatch(outer, "\b(VALUES|SELECT)\b", opts))
+        End If
+        Return True
+    End Function
+
+    ''' <summary>Text with its parenthesised parts blanked out, innermost first, so that only its outer level is seen.</summary>
+    Private Shared Function OuterLevel(s As String) As String
+        Dim previous As String
+        Do
+            previous = s
+            s = Regex.Replace(s, "\([^()]*\)", Function(x) New String(" "c, x.Length))
+        Loop While s <> previous
+        Return s
     End Function
 
     ''' <summary>Runs one statement; returns the status of a RETURN, else Nothing.</summary>
