@@ -147,7 +147,7 @@ Partial Public Class Session
         Return w.EndMessage()
     End Function
 
-    ''' <summary>A pooled connection's reset: what a closed connection left open is rolled back.</summary>
+    ''' <summary>A pooled connection's reset: the session's state starts afresh, and what a closed connection left open is rolled back.</summary>
     Private Sub ResetConnection(keepTransaction As Boolean)
         NoCount = False
         ScopeIdentity = Nothing
