@@ -9,32 +9,14 @@ Partial Public Class DB24JUL2026_2
     Public Shared Function ExecuteTable(sConnectionString As String, Sql As String, _
                                         ParamArray Values() As SqlParameter) As DataTable
 
-        Try
-
-            Dim dt As New DataTable
-
-            Using c As New SqlConnection(sConnectionString)
-
-                Using cmd As New SqlCommand(Sql, c)
-
-                    cmd.CommandTimeout = 300
-                    If Values IsNot Nothing Then cmd.Parameters.AddRange(Values)
-
-                    c.Open()
-
-                    Using dr As SqlDataReader = cmd.ExecuteReader
-                        dt.Load(dr)
-                    End Using
-
-                End Using
-
-            End Using
-
-            Return dt
-
-        Catch ex As Exception
-            ThrowError(ex, "ExecuteTable")
-        End Try
+        Return RunCommand(sConnectionString, Sql, Values, "ExecuteTable",
+                          Function(cmd)
+                              Dim dt As New DataTable
+                              Using dr As SqlDataReader = cmd.ExecuteReader
+                                  dt.Load(dr)
+                              End Using
+                              Return dt
+                          End Function)
 
     End Function
 
@@ -56,26 +38,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Function ExecuteCount(sConnectionString As String, Sql As String, _
                                         ParamArray Values() As SqlParameter) As Integer
 
-        Try
-
-            Using c As New SqlConnection(sConnectionString)
-
-                Using cmd As New SqlCommand(Sql, c)
-
-                    cmd.CommandTimeout = 300
-                    If Values IsNot Nothing Then cmd.Parameters.AddRange(Values)
-
-                    c.Open()
-
-                    Return ToInt(cmd.ExecuteScalar)
-
-                End Using
-
-            End Using
-
-        Catch ex As Exception
-            ThrowError(ex, "ExecuteCount")
-        End Try
+        Return RunCommand(sConnectionString, Sql, Values, "ExecuteCount", Function(cmd) ToInt(cmd.ExecuteScalar))
 
     End Function
 
@@ -96,27 +59,8 @@ Partial Public Class DB24JUL2026_2
     Public Shared Function ExecuteInsert(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As Integer
 
-        Try
-
-            Using c As New SqlConnection(sConnectionString)
-
-                Using cmd As New SqlCommand(Sql, c)
-
-                    cmd.CommandTimeout = 300
-                    If Values IsNot Nothing Then cmd.Parameters.AddRange(Values)
-
-                    c.Open()
-
-                    ' The number of rows affected.
-                    Return cmd.ExecuteNonQuery
-
-                End Using
-
-            End Using
-
-        Catch ex As Exception
-            ThrowError(ex, "ExecuteInsert")
-        End Try
+        ' The number of rows affected.
+        Return RunCommand(sConnectionString, Sql, Values, "ExecuteInsert", Function(cmd) cmd.ExecuteNonQuery)
 
     End Function
 
@@ -146,6 +90,36 @@ Partial Public Class DB24JUL2026_2
 #End Region
 
 #Region "public shared functions - Helpers"
+
+    ''' <summary>
+    ''' Runs work on a command of Sql and Values over a connection of its own, opened for it and
+    ''' closed after it; an error names sMethodName.
+    ''' </summary>
+    Private Shared Function RunCommand(Of T)(sConnectionString As String, Sql As String, Values() As SqlParameter,
+                                            sMethodName As String, work As Func(Of SqlCommand, T)) As T
+
+        Try
+
+            Using c As New SqlConnection(sConnectionString)
+
+                Using cmd As New SqlCommand(Sql, c)
+
+                    cmd.CommandTimeout = 300
+                    If Values IsNot Nothing Then cmd.Parameters.AddRange(Values)
+
+                    c.Open()
+
+                    Return work(cmd)
+
+                End Using
+
+            End Using
+
+        Catch ex As Exception
+            ThrowError(ex, sMethodName)
+        End Try
+
+    End Function
 
     ''' <summary>
     ''' Throws an exception that names the method and keeps ex inside it.
