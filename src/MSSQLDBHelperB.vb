@@ -106,26 +106,35 @@ Partial Public Class MSSQLDBHelperB
 #Region "JSON / XML (SQL Server FOR JSON / FOR XML)"
 
     Public Async Function JsonText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
-        ' Only the first column of the first row is read, and a NULL or missing result comes back
-        ' as Nothing.
-        Dim t = Await ScalarText(Of String)(sql, p)
+        ' The first column of every row is read, because SQL Server sends output longer than 2,033
+        ' characters in several rows; a NULL or missing result comes back as Nothing.
+        Dim t = Joined(Await SelectText(sql, p))
         ' may already be JSON
         Return t
     End Function
 
     Public Async Function XmlText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim x = Await ScalarText(Of String)(sql, p)
+        Dim x = Joined(Await SelectText(sql, p))
         Return x
     End Function
 
     Public Async Function JsonSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim t = Await ScalarSP(Of String)(procedureName, p)
+        Dim t = Joined(Await SelectSP(procedureName, p))
         Return t
     End Function
 
     Public Async Function XmlSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim x = Await ScalarSP(Of String)(procedureName, p)
+        Dim x = Joined(Await SelectSP(procedureName, p))
         Return x
+    End Function
+
+    ''' <summary>
+    ''' The first column of all rows joined in order; Nothing when there is no row or the first is
+    ''' NULL.
+    ''' </summary>
+    Private Shared Function Joined(dt As DataTable) As String
+        If dt.Rows.Count = 0 OrElse dt.Rows(0)(0) Is DBNull.Value Then Return Nothing
+        Return String.Concat(dt.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()))
     End Function
 
 #End Region

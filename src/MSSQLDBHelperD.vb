@@ -195,10 +195,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Using cn As New SqlConnection(_connectionString)
             Dim cmd = CreateCommand(cn, Nothing, sql, CommandType.Text, parameters)
             Await cn.OpenAsync()
-            Dim xml = Await cmd.ExecuteScalarAsync()
-            ' Only a missing row gives Nothing. A SQL NULL is DBNull, whose ToString is an empty
-            ' string.
-            Return If(xml Is Nothing, Nothing, xml.ToString())
+            Return Await JoinedAsync(cmd)
         End Using
     End Function
 
@@ -206,8 +203,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Using cn As New SqlConnection(_connectionString)
             Dim cmd = CreateCommand(cn, Nothing, sql, CommandType.Text, parameters)
             Await cn.OpenAsync()
-            Dim xml = Await cmd.ExecuteScalarAsync()
-            Return If(xml Is Nothing, Nothing, xml.ToString())
+            Return Await JoinedAsync(cmd)
         End Using
     End Function
 
@@ -252,6 +248,21 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Dim cmd As New SqlCommand(commandText, cn, transaction) With {.CommandType = commandType, .CommandTimeout = 60}
         If parameters IsNot Nothing AndAlso parameters.Length > 0 Then cmd.Parameters.AddRange(parameters)
         Return cmd
+    End Function
+
+    ''' <summary>
+    ''' The first column of all rows joined in order, because SQL Server sends output longer than
+    ''' 2,033 characters in several rows. Only a missing row gives Nothing. A SQL NULL is DBNull,
+    ''' whose ToString is an empty string.
+    ''' </summary>
+    Private Shared Async Function JoinedAsync(cmd As SqlCommand) As Task(Of String)
+        Dim xml As Object = Nothing
+        Using rd = Await cmd.ExecuteReaderAsync()
+            While Await rd.ReadAsync()
+                xml = String.Concat(xml, rd(0))
+            End While
+        End Using
+        Return If(xml Is Nothing, Nothing, xml.ToString())
     End Function
 
     Private Shared Function ConvertResult(Of T)(value As Object) As T

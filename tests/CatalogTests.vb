@@ -30,6 +30,15 @@ Public Class CatalogTests
         DB.Execute("CREATE PROCEDURE C8Xml @Id INT AS SELECT Name, Ok FROM C8 WHERE Id = @Id FOR XML PATH, ROOT('Items')")
         Assert.Equal("[{""Name"":""a<b""},{""Name"":""c""}]", Await b.JsonSP("C8Json"))
         Assert.Equal("<Items><row><Name>a&lt;b</Name><Ok>1</Ok></row></Items>", Await b.XmlSP("C8Xml", MSSQLDBHelperB.P("@Id", 1)))
+        ' Output longer than 2,033 characters comes in several rows, which are read whole.
+        Dim longNote = New String("n"c, 3000)
+        DB.Execute("UPDATE C8 SET Note = @N WHERE Id = 2", DB.P("@N", longNote))
+        Assert.Equal("[{""Note"":""" & longNote & """}]", Await b.JsonText("SELECT Note FROM C8 WHERE Id = 2 FOR JSON PATH"))
+        Assert.Equal("<row><Note>" & longNote & "</Note></row>", Await b.XmlText("SELECT Note FROM C8 WHERE Id = 2 FOR XML PATH"))
+        DB.Execute("CREATE PROCEDURE C8LongJson AS SELECT Note FROM C8 WHERE Id = 2 FOR JSON PATH")
+        DB.Execute("CREATE PROCEDURE C8LongXml AS SELECT Note FROM C8 WHERE Id = 2 FOR XML PATH")
+        Assert.Equal("[{""Note"":""" & longNote & """}]", Await b.JsonSP("C8LongJson"))
+        Assert.Equal("<row><Note>" & longNote & "</Note></row>", Await b.XmlSP("C8LongXml"))
     End Function
 
     <Fact>
@@ -46,6 +55,11 @@ Public Class CatalogTests
         Assert.Equal("<t Id=""2""/>", Await d.XmlAsync("SELECT Id FROM C13 t WHERE Id = 2 FOR XML AUTO"))
         Assert.Equal("<C13><Id>2</Id><Name>c</Name></C13>", Await d.XmlAsync("SELECT Id, Name FROM C13 WHERE Id = 2 FOR XML AUTO, ELEMENTS"))
         Assert.Contains("EXPLICIT", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() d.XmlAsync("SELECT Id FROM C13 FOR XML EXPLICIT"))).Message)
+        ' Output longer than 2,033 characters comes in several rows, which are read whole.
+        Dim longNote = New String("n"c, 3000)
+        DB.Execute("UPDATE C13 SET Note = @N WHERE Id = 2", DB.P("@N", longNote))
+        Assert.Equal("[{""Note"":""" & longNote & """}]", Await d.JsonAsync("SELECT Note FROM C13 WHERE Id = 2 FOR JSON PATH"))
+        Assert.Equal("<row><Note>" & longNote & "</Note></row>", Await d.XmlAsync("SELECT Note FROM C13 WHERE Id = 2 FOR XML PATH"))
     End Function
 
     <Fact>

@@ -128,7 +128,8 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
     ''' <summary>
     ''' SELECT ... FOR JSON PATH or AUTO [, ROOT('name')] [, WITHOUT_ARRAY_WRAPPER] [, INCLUDE_NULL_VALUES]
     ''' and FOR XML PATH[('row')], RAW[('row')] or AUTO [, ROOT('name')] [, ELEMENTS]: the rows as one
-    ''' JSON array of objects, or as one XML element a row, in one column of one row. PATH and ELEMENTS
+    ''' JSON array of objects, or as one XML element a row, in one column, cut into rows of 2,033
+    ''' characters as SQL Server sends output longer than that. PATH and ELEMENTS
     ''' give a child element a column, RAW and AUTO an attribute; AUTO, on one table, names the rows
     ''' after the table or its alias. NULL columns are left out, as SQL Server leaves them out. Any other
     ''' mode or option is refused.
@@ -181,7 +182,8 @@ UNION ALL SELECT constraint_id FROM (SELECT 'PK:' || TABLE_NAME AS constraint_id
             output = If(root Is Nothing, sb.ToString(), "<" & root & ">" & sb.ToString() & "</" & root & ">")
         End If
         Dim column As New ColumnInfo With {.Name = If(isJson, "JSON", "XML") & "_F52E2B61-18A1-11d1-B105-00805F49916B", .Kind = SqlKind.NVarChar}
-        WriteResult(New List(Of ColumnInfo) From {column}, New List(Of Object()) From {New Object() {output}}, w)
+        Dim chunks = Enumerable.Range(0, Math.Max(1, (output.Length + 2032) \ 2033)).Select(Function(i) New Object() {output.Substring(i * 2033, Math.Min(2033, output.Length - i * 2033))}).ToList()
+        WriteResult(New List(Of ColumnInfo) From {column}, chunks, w)
         w.Done(doneToken, If(NoCount, 0, TdsWriter.DoneCount), &HC1, 1)
         Return True
     End Function
