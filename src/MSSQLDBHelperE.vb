@@ -975,9 +975,12 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         Return Table("SELECT session_id, blocking_session_id, wait_type, wait_time, wait_resource FROM sys.dm_exec_requests WHERE blocking_session_id <> 0")
     End Function
 
-    ''' <summary>SCOPE_IDENTITY() value do (SQL Server)</summary>
+    ''' <summary>
+    ''' @@IDENTITY value do (SQL Server) - connection par aakhri identity, kisi bhi scope ki; isliye
+    ''' Begin() ke andar bulayein, jahan insert bhi usi connection par chala
+    ''' </summary>
     Public Shared Function GetLastIdentity() As Object
-        Return Scalar("SELECT SCOPE_IDENTITY()")
+        Return Scalar("SELECT @@IDENTITY")
     End Function
 
     ''' <summary>

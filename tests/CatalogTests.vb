@@ -93,6 +93,8 @@ Public Class CatalogTests
         DB.Begin()
         DB.Exec("INSERT INTO C28 (Name) VALUES ('c')")
         Assert.Equal(3L, DB.GetLastIdentity())
+        DB.Exec("INSERT INTO C28 (Name) VALUES (@N)", DB.P("@N", "d"))
+        Assert.Equal(4L, DB.GetLastIdentity())
         DB.Commit()
         ' A write that waits for another session's open transaction shows who blocks it.
         Dim locked As New ManualResetEventSlim(), release As New ManualResetEventSlim()

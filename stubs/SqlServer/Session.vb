@@ -30,6 +30,8 @@ Partial Public Class Session
     ''' batches share one, while sp_executesql and procedures each have their own.
     ''' </summary>
     Private ScopeIdentity As Long?
+    ''' <summary>The key of the last row the session inserted in any scope (@@IDENTITY).</summary>
+    Private LastIdentity As Long?
     Private _transaction As Long
     ''' <summary>When the running request began to wait for a lock (UTC ticks), 0 while it waits for nothing.</summary>
     Private _waitingSince As Long
@@ -88,6 +90,7 @@ Partial Public Class Session
         conn.CreateFunction("GETDATE", Function() ColumnInfo.FormatDate(Date.Now), isDeterministic:=False)
         conn.CreateFunction("GETUTCDATE", Function() ColumnInfo.FormatDate(Date.UtcNow), isDeterministic:=False)
         conn.CreateFunction("SCOPE_IDENTITY", Function() ScopeIdentity, isDeterministic:=False)
+        conn.CreateFunction("LAST_IDENTITY", Function() LastIdentity, isDeterministic:=False)
         conn.CreateFunction("NEWID", Function() Guid.NewGuid().ToString("D").ToUpperInvariant(), isDeterministic:=False)
         RegisterServerFunctions(conn)
         ' Notes when a statement starts to wait for a lock; returning 0 leaves the retrying to Microsoft.Data.Sqlite.
@@ -151,6 +154,7 @@ Partial Public Class Session
     Private Sub ResetConnection(keepTransaction As Boolean)
         NoCount = False
         ScopeIdentity = Nothing
+        LastIdentity = Nothing
         If Not keepTransaction AndAlso InTransaction() Then
             Exec("ROLLBACK")
             _transaction = 0

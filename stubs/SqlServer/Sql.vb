@@ -167,7 +167,10 @@ Partial Public Class Session
         Dim keyword = Regex.Match(statement, "^\w+").Value.ToUpperInvariant()
         Dim curCmd = If(keyword = "SELECT", &HC1, If(keyword = "INSERT", &HC3, If(keyword = "UPDATE", &HC5, If(keyword = "DELETE", &HC4, 0))))
         Dim rows = Execute(text, Translate(statement), vars, w)
-        If curCmd = &HC3 AndAlso rows > 0 Then ScopeIdentity = SQLitePCL.raw.sqlite3_last_insert_rowid(Db.Handle)
+        If curCmd = &HC3 AndAlso rows > 0 Then
+            ScopeIdentity = SQLitePCL.raw.sqlite3_last_insert_rowid(Db.Handle)
+            LastIdentity = ScopeIdentity
+        End If
         Dim status = If(curCmd <> 0 AndAlso Not NoCount, TdsWriter.DoneCount, 0)
         w.Done(doneToken, status, curCmd, rows)
         Return Nothing
@@ -178,7 +181,7 @@ Partial Public Class Session
         Dim opts = RegexOptions.IgnoreCase
         s = Regex.Replace(s, "\bdbo\.", "", opts)
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", opts)
-        s = Regex.Replace(s, "@@IDENTITY\b", "NULLIF(last_insert_rowid(),0)", opts)
+        s = Regex.Replace(s, "@@IDENTITY\b", "LAST_IDENTITY()", opts)
         s = Regex.Replace(s, "\(\s*MAX\s*\)", "(-1)", opts)
         ' A case-sensitive collation compares as SQLite's BINARY, a case-insensitive one as NOCASE.
         s = Regex.Replace(s, "\bCOLLATE\s+\w*_CS_\w*", "COLLATE BINARY", opts)
