@@ -85,8 +85,14 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         End If
         ' Pehle connection banao aur open karo, phir BeginTransaction() call karo
         _txConnection = CreateNewConnection()
-        _txConnection.Open()
-        _txTransaction = _txConnection.BeginTransaction()
+        Try
+            _txConnection.Open()
+            _txTransaction = _txConnection.BeginTransaction()
+        Catch
+            ' Open ya BeginTransaction fail ho to thread par koi transaction na chhodo
+            CleanupTransaction()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>Transaction confirm karo aur database mein permanent karo</summary>
@@ -405,10 +411,12 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
     ''' <summary>SQL Server mein SqlBulkCopy - ADO.NET ka fastest method</summary>
     Private Shared Function BulkInsertSqlServer(tableName As String, dt As DataTable, batchSize As Integer) As Boolean
-        Dim conn As New SqlConnection(ConnectionString)
+        ' Transaction chal rahi hai to usi connection aur transaction mein copy karo
+        Dim ownConn As Boolean = (_txConnection Is Nothing)
+        Dim conn As SqlConnection = If(ownConn, New SqlConnection(ConnectionString), CType(_txConnection, SqlConnection))
         Try
-            conn.Open()
-            Using bulkCopy As New SqlBulkCopy(conn)
+            If ownConn Then conn.Open()
+            Using bulkCopy As New SqlBulkCopy(conn, SqlBulkCopyOptions.Default, If(ownConn, Nothing, CType(_txTransaction, SqlTransaction)))
                 bulkCopy.DestinationTableName = tableName
                 bulkCopy.BatchSize = batchSize
                 bulkCopy.BulkCopyTimeout = CommandTimeout
@@ -425,8 +433,10 @@ Partial Public NotInheritable Class MSSQLDBHelperE
             LastError = ex.Message
             Throw New Exception("DB.BulkInsert (SQL Server) Error: " & ex.Message, ex)
         Finally
-            conn.Close()
-            conn.Dispose()
+            If ownConn Then
+                conn.Close()
+                conn.Dispose()
+            End If
         End Try
     End Function
 
@@ -435,6 +445,8 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         Begin()
         Try
             For Each row As DataRow In dt.Rows
+                ' Deleted row ki values padhi nahi ja sakti; SqlBulkCopy bhi use chhod deta hai
+                If row.RowState = DataRowState.Deleted Then Continue For
                 Dim cols = New StringBuilder()
                 Dim vals = New StringBuilder()
                 Dim ps As New List(Of DbParameter)
@@ -471,6 +483,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
         Begin()
         Try
             For Each row As DataRow In dt.Rows
+                If row.RowState = DataRowState.Deleted Then Continue For
                 Dim sets = New StringBuilder()
                 Dim ps As New List(Of DbParameter)
 
@@ -560,7 +573,12 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
     ''' <summary>JSON special characters escape karo</summary>
     Private Shared Function JsonEscape(s As String) As String
-        Return s.Replace("\", "\\").Replace("""", "\""").Replace(vbCrLf, "\n").Replace(vbLf, "\n").Replace(vbCr, "\n")
+        s = s.Replace("\", "\\").Replace("""", "\""").Replace(vbCrLf, "\n").Replace(vbLf, "\n").Replace(vbCr, "\n")
+        ' Baaki control characters (tab waghera) JSON string mein \u00XX ban kar hi aa sakte hain
+        For c = 0 To 31
+            s = s.Replace(ChrW(c), "\u" & c.ToString("x4"))
+        Next
+        Return s
     End Function
 
     ''' <summary>Object ka numeric type hai ya nahi</summary>

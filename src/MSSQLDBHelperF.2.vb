@@ -127,7 +127,9 @@ Partial Public Class MSSQLDBHelperF
     ''' </summary>
     Public Async Function Bulk_InsertAsync(dt As DataTable, tblName As String, batchsize As Integer) As Task(Of Integer)
         Await OpenAsync()
-        Using bulkCopy = New SqlClient.SqlBulkCopy(Connection)
+        ' A pending transaction is handed on, because SqlClient refuses a bulk copy on its
+        ' connection outside it.
+        Using bulkCopy = New SqlClient.SqlBulkCopy(Connection, SqlClient.SqlBulkCopyOptions.Default, Transaction)
             bulkCopy.DestinationTableName = tblName
             bulkCopy.BatchSize = batchsize
             ' Zero removes the time limit, so large tables are not cut off by a timeout.
@@ -152,8 +154,10 @@ Partial Public Class MSSQLDBHelperF
     Public Async Function Save_Source_Changes_To_DBAsync(dt As DataTable, tblName As String, PrimaryKeyColumn As String) As Task(Of Integer)
         Await OpenAsync()
         Dim rowsAffected As Integer = 0
-        ' Every row is written whatever its RowState, with one UPDATE per row, awaited in turn.
+        ' Every row but a deleted one, whose values cannot be read, is written whatever its
+        ' RowState, with one UPDATE per row, awaited in turn.
         For Each dr As DataRow In dt.Rows
+            If dr.RowState = DataRowState.Deleted Then Continue For
             Dim updateList As New List(Of DBParameter)
             For Each col As DataColumn In dt.Columns
                 ' The key column is matched case-insensitively and kept out of the SET list.

@@ -592,7 +592,9 @@ Partial Public Class MSSQLDBHelperF
         Open()
         ' Columns are mapped by name, so every DataTable column must exist under the same name in
         ' the destination table.
-        Using bc As New SqlBulkCopy(Connection)
+        ' A pending transaction is handed on, because SqlClient refuses a bulk copy on its
+        ' connection outside it.
+        Using bc As New SqlBulkCopy(Connection, SqlBulkCopyOptions.Default, _Transaction)
             bc.DestinationTableName = TableName
             ' The number of rows sent to the server in each batch.
             bc.BatchSize = BatchSize
@@ -609,7 +611,7 @@ Partial Public Class MSSQLDBHelperF
 
     Public Async Function ds_BulkInsertAsync(TableName As String, dt As DataTable, Optional BatchSize As Integer = 1000) As Task(Of Integer)
         Await OpenAsync()
-        Using bc As New SqlBulkCopy(Connection)
+        Using bc As New SqlBulkCopy(Connection, SqlBulkCopyOptions.Default, _Transaction)
             bc.DestinationTableName = TableName
             bc.BatchSize = BatchSize
             bc.BulkCopyTimeout = 0
@@ -632,6 +634,8 @@ Partial Public Class MSSQLDBHelperF
 
         For Each dr As DataRow In dt.Rows
 
+            ' A deleted row's values cannot be read, so it is left out.
+            If dr.RowState = DataRowState.Deleted Then Continue For
             Dim params As New List(Of DBParameter)
 
             For Each col As DataColumn In dt.Columns
@@ -661,6 +665,7 @@ Partial Public Class MSSQLDBHelperF
 
         For Each dr As DataRow In dt.Rows
 
+            If dr.RowState = DataRowState.Deleted Then Continue For
             Dim params As New List(Of DBParameter)
 
             For Each col As DataColumn In dt.Columns

@@ -56,6 +56,13 @@ Public Class HelperETests
         DB.Execute("INSERT INTO E18 VALUES ('lost')")
         DB.RollBack()
         Assert.Equal(1, DB.Value(Of Integer)("SELECT COUNT(*) FROM E18"))
+        ' A Begin that cannot connect leaves no transaction behind on the thread.
+        Dim good = DB.ConnectionString
+        DB.ConnectionString = "Server=127.0.0.1,1;Connect Timeout=1"
+        Assert.ThrowsAny(Of Exception)(Sub() DB.Begin())
+        DB.ConnectionString = good
+        DB.Begin()
+        DB.RollBack()
     End Sub
 
     <Fact>
@@ -98,6 +105,7 @@ Public Class HelperETests
         DB.Execute("CREATE TABLE E21 (Name NVARCHAR(50), Qty INT, Ok BIT)")
         DB.Execute("INSERT INTO E21 VALUES (@N, 2, 1)", DB.P("@N", "a ""b"", c"))
         Assert.Equal("[{""Name"":""a \""b\"", c"",""Qty"":2,""Ok"":true}]", DB.Json("SELECT * FROM E21"))
+        Assert.Equal("[{""T"":""x\u0009y""}]", DB.Json("SELECT @T AS T", DB.P("@T", "x" & vbTab & "y")))
         Assert.Contains("<Qty>2</Qty>", DB.Xml("SELECT * FROM E21"))
         Assert.Equal("Name,Qty,Ok" & vbCrLf & """a """"b"""", c"",2,True" & vbCrLf, DB.Csv("SELECT * FROM E21").Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf))
         Dim file = Path.GetTempFileName()
