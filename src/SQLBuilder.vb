@@ -63,6 +63,8 @@ Public Class SQLBuilder
     ''' </summary>
     Public Function Where(condition As String, ParamArray params As DbParameter()) As SQLBuilder
         _where = condition
+        ' The new condition takes its own parameters in place of the old ones.
+        _paramList.Clear()
         If params IsNot Nothing AndAlso params.Length > 0 Then
             _paramList.AddRange(params)
         End If

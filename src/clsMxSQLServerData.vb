@@ -2029,7 +2029,7 @@ Public Class clsMxSQLServerData
                             .Parameters.AddWithValue("@Description", Description)
                             .Parameters.AddWithValue("@ProductName", ProductName)
                             .Parameters.AddWithValue("@ProductCode", ProductCode)
-                            .Parameters.AddWithValue("@ProductID ", DBNull.Value)
+                            .Parameters.AddWithValue("@ProductID ", ProductID)
                             .Parameters.AddWithValue("@ProductVersion", ProductVersion)
                             .Parameters.AddWithValue("@ComputerName", ComputerName)
                             .Parameters.AddWithValue("@UserName", UserName)

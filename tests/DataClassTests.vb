@@ -196,7 +196,7 @@ Public Class DataClassTests
         Assert.Equal(1, DB.Scalar("SELECT COUNT(*) FROM aipsCaptureSMS WHERE SMSBody = 'hello 53'"))
         mx.prs_aipsUninstallTrack("slow", "too slow", "App53", "pc", "pid", "1.0", "box", "ann", "en")
         Dim row = DB.Table("SELECT * FROM aipsUninstallTrack WHERE ProductName = 'App53'").Rows(0)
-        Assert.Equal(New Object() {"slow", DBNull.Value, "en"}, {row("Reason"), row("ProductID"), row("ProductLanguage")})
+        Assert.Equal(New Object() {"slow", "pid", "en"}, {row("Reason"), row("ProductID"), row("ProductLanguage")})
         Add("aipsElrivikAPI", "FileName", "f53.dll", "API", "https://api.example/53")
         Assert.Equal("https://api.example/53", Rows(mx.prs_aipsElrivikAPIGetAPIFromFileName("F53.DLL"))(0)("API"))
         Add("aipsMobilesLinks", "BoundByUserID", "u53", "LinkName", "b", "LinkURL", "2")
