@@ -12,20 +12,20 @@ Partial Public Class MSSQLDBHelperB
         ' throws, and the exception comes out at the Await below.
         t = Task.Run(Async Function()
                          Dim dt As DataTable = New DataTable
-                         ' 2 Fire the connection with conn as the object of SqlConnection
+                         ' Fire the connection with conn as the object of SqlConnection
                          '   This ensures the disposal of the connection obects after usage
                          Using conn As New SqlConnection(_cs)
-                             ' 3 Open the SQL connection object ASYNC
+                             ' Open the SQL connection object ASYNC
                              Await conn.OpenAsync()
-                             ' 4 Fire up the command with comm as the object of the SqlCommand in SELECT MODE
+                             ' Fire up the command with comm as the object of the SqlCommand in SELECT MODE
                              '   This requres the command object, query and connection
                              '   This ensures disposal of Command Object after usage
                              Using comm As New SqlCommand(q, conn)
                                  If Not param Is Nothing Then
-                                     ' 5 Add the params to the command which is coming in array format
+                                     ' Add the params to the command which is coming in array format
                                      comm.Parameters.AddRange(param)
                                  End If
-                                 ' 6 Now this is a select - hence the object of SqlDataReader is used
+                                 ' Now this is a select - hence the object of SqlDataReader is used
                                  '   To execute the reader - Command object is used to Execute Reader
                                  '   ... This command object has connection and the query
                                  '   Hence comda is fired ASYNC

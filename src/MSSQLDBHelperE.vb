@@ -20,7 +20,7 @@ Imports System.Text
 ''' </summary>
 Partial Public NotInheritable Class MSSQLDBHelperE
 
-#Region "π¦ STATIC PROPERTIES (Configuration)"
+#Region "STATIC PROPERTIES (Configuration)"
 
     ''' <summary>Database ConnectionString</summary>
     Public Shared Property ConnectionString As String
@@ -57,7 +57,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
     Private Sub New()
     End Sub
 
-#Region "π¦ TRANSACTION SUPPORT â Begin / Commit / RollBack"
+#Region "TRANSACTION SUPPORT — Begin / Commit / RollBack"
 
     ' ThreadStatic - har thread ki apni transaction.
     ' <ThreadStatic()> Shared fields cannot have initializers - Begin() mein ConnectionString se connection banao.
@@ -128,7 +128,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ PARAMETER HELPERS"
+#Region "PARAMETER HELPERS"
 
     ''' <summary>
     ''' Simple parameter helper - name aur value dein.
@@ -156,7 +156,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ INTERNAL CORE â Repeated Connection Pattern Centralized"
+#Region "INTERNAL CORE — Repeated Connection Pattern Centralized"
 
     ''' <summary>Naya disposable connection banao</summary>
     Private Shared Function CreateNewConnection() As DbConnection
@@ -238,7 +238,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SELECT FUNCTIONS"
+#Region "SELECT FUNCTIONS"
 
     ''' <summary>
     ''' SELECT - DataTable wapas karo.
@@ -305,7 +305,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ ACTION FUNCTIONS (INSERT / UPDATE / DELETE)"
+#Region "ACTION FUNCTIONS (INSERT / UPDATE / DELETE)"
 
     ''' <summary>
     ''' INSERT / UPDATE / DELETE - affected rows count wapas.
@@ -324,7 +324,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SCALAR FUNCTIONS"
+#Region "SCALAR FUNCTIONS"
 
     ''' <summary>Ek hi value lautao - COUNT, SUM, MAX, IDENTITY etc.</summary>
     ''' <example>
@@ -357,7 +357,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ STORED PROCEDURE"
+#Region "STORED PROCEDURE"
 
     ''' <summary>SP ko table rows ke saath call karein - DataTable aata hai</summary>
     Public Shared Function SP(procName As String, ParamArray params As DbParameter()) As DataTable
@@ -389,7 +389,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ BULK OPERATIONS"
+#Region "BULK OPERATIONS"
 
     ''' <summary>
     ''' Lakhs of rows ek saath insert karo - performance ke liye best.
@@ -510,7 +510,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ JSON / XML / CSV OUTPUT"
+#Region "JSON / XML / CSV OUTPUT"
 
     ''' <summary>SQL result ko JSON string mein convert karo - API responses ke liye</summary>
     ''' <example>
@@ -620,7 +620,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SQL LOGGING"
+#Region "SQL LOGGING"
 
     Private Shared ReadOnly _historyLock As New Object()
     Private Shared _history As New List(Of SqlLogEntry)()
@@ -680,7 +680,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ ENTITY OPERATIONS (object/reflection based)"
+#Region "ENTITY OPERATIONS (object/reflection based)"
 
     ''' <summary>Object se INSERT karo - properties = columns automatically</summary>
     Public Shared Function Save(entity As Object, Optional tableName As String = Nothing) As Integer
@@ -798,7 +798,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SCHEMA HELPERS"
+#Region "SCHEMA HELPERS"
 
     ''' <summary>Table database mein exist karti hai?</summary>
     Public Shared Function TableExists(tableName As String) As Boolean
@@ -828,7 +828,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ PAGINATION HELPER"
+#Region "PAGINATION HELPER"
 
     ''' <summary>
     ''' SQL Server style pagination - OFFSET FETCH use karta hai
@@ -858,7 +858,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ CACHE LAYER (in memory)"
+#Region "CACHE LAYER (in memory)"
 
     ''' <summary>Static Dictionary cache - lock ke saath thread safe, expiry based</summary>
     Private Shared ReadOnly _cacheLock As New Object()
@@ -909,7 +909,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SCRIPT FILE EXECUTION"
+#Region "SCRIPT FILE EXECUTION"
 
     ''' <summary>
     ''' SQL script execute karo - GO delimiter support, error aaye to rollback
@@ -966,7 +966,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ CONNECTION DIAGNOSTICS"
+#Region "CONNECTION DIAGNOSTICS"
 
     ''' <summary>Database connectivity check karo - quick ping</summary>
     Public Shared Function Ping() As Boolean
@@ -1022,7 +1022,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ SQLBUILDER â Fluent Ad-Hoc Query Builder"
+#Region "SQLBUILDER — Fluent Ad-Hoc Query Builder"
 
     ''' <summary>
     ''' Fluent ad-hoc query builder shuru karo
@@ -1043,7 +1043,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
 #End Region
 
-#Region "π¦ ASYNC WRAPPERS"
+#Region "ASYNC WRAPPERS"
 
     ''' <summary>Async table</summary>
     Public Shared Async Function TableAsync(sql As String, ParamArray params As DbParameter()) As Task(Of DataTable)

@@ -1,7 +1,7 @@
 Imports System.IO
 Partial Public Class MSSQLDBHelperF
 
-#Region "2. Async drop-in replacements — all DB methods"
+#Region "Async drop-in replacements — all DB methods"
 
     ''' <summary>
     '''Async replacement for Get_Single.
