@@ -84,11 +84,11 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Return Await ScalarAsync(Of Integer)(sql, P("@Id", id)) > 0
     End Function
 
-    Public Async Function QueryStoredProcAsync(sql As String, ParamArray args As SqlParameter()) As Task(Of DataTable)
+    Public Async Function QueryStoredProcAsync(procedureName As String, ParamArray args As SqlParameter()) As Task(Of DataTable)
         Dim table As New DataTable()
         Using connection As New SqlConnection(_connectionString)
             Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.StoredProcedure, args)
+            Using command = CreateCommand(connection, Nothing, procedureName, CommandType.StoredProcedure, args)
                 Using reader = Await command.ExecuteReaderAsync()
                     table.Load(reader)
                 End Using
@@ -97,19 +97,19 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Return table
     End Function
 
-    Public Async Function ExecuteStoredProcAsync(sql As String, ParamArray args As SqlParameter()) As Task(Of Integer)
+    Public Async Function ExecuteStoredProcAsync(procedureName As String, ParamArray args As SqlParameter()) As Task(Of Integer)
         Using connection As New SqlConnection(_connectionString)
             Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.StoredProcedure, args)
+            Using command = CreateCommand(connection, Nothing, procedureName, CommandType.StoredProcedure, args)
                 Return Await command.ExecuteNonQueryAsync()
             End Using
         End Using
     End Function
 
-    Public Async Function ScalarStoredProcAsync(Of T)(sql As String, ParamArray args As SqlParameter()) As Task(Of T)
+    Public Async Function ScalarStoredProcAsync(Of T)(procedureName As String, ParamArray args As SqlParameter()) As Task(Of T)
         Using connection As New SqlConnection(_connectionString)
             Await connection.OpenAsync()
-            Using command = CreateCommand(connection, Nothing, sql, CommandType.StoredProcedure, args)
+            Using command = CreateCommand(connection, Nothing, procedureName, CommandType.StoredProcedure, args)
                 Dim result As Object = Await command.ExecuteScalarAsync()
                 Return ConvertResult(Of T)(result)
             End Using

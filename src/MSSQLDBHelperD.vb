@@ -223,9 +223,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
             tx = cn.BeginTransaction()
 
             Try
-                Dim tx2 = New DbTransactionHelper(cn, tx)
-
-                Await work(tx2)
+                Await work(New DbTransactionHelper(cn, tx))
 
                 tx.Commit()
             Catch
@@ -256,13 +254,13 @@ Partial Public NotInheritable Class MSSQLDBHelperD
     ''' whose ToString is an empty string.
     ''' </summary>
     Private Shared Async Function JoinedAsync(cmd As SqlCommand) As Task(Of String)
-        Dim xml As Object = Nothing
+        Dim text As Object = Nothing
         Using rd = Await cmd.ExecuteReaderAsync()
             While Await rd.ReadAsync()
-                xml = String.Concat(xml, rd(0))
+                text = String.Concat(text, rd(0))
             End While
         End Using
-        Return If(xml Is Nothing, Nothing, xml.ToString())
+        Return If(text Is Nothing, Nothing, text.ToString())
     End Function
 
     Private Shared Function ConvertResult(Of T)(value As Object) As T

@@ -8,17 +8,17 @@ Partial Public NotInheritable Class MSSQLDBHelperE
     '================= Async WRAPPERS ================
     'Wrapper to use 	with	Await QueryAsync(...) 
     Public Shared Async Function QueryAsync(sql As String, ParamArray parameters As DbParameter()) As Task(Of DataTable)
-        ' tx is True when no shared transaction is open; the call then owns a fresh connection and
-        ' must open and dispose it itself.
-        Dim tx = _txConnection Is Nothing
-        Dim dbcon = If(tx, CreateNewConnection(), _txConnection)
+        ' ownConn is True when no shared transaction is open; the call then owns a fresh connection
+        ' and must open and dispose it itself.
+        Dim ownConn = _txConnection Is Nothing
+        Dim dbcon = If(ownConn, CreateNewConnection(), _txConnection)
         Dim dt = New DataTable()
 
         Try
             Using command = dbcon.CreateCommand()
                 command.CommandText = sql
                 command.CommandTimeout = CommandTimeout
-                If Not tx Then
+                If Not ownConn Then
                     ' A command on the shared connection must carry its pending transaction, or
                     ' SqlClient refuses to run it.
                     command.Transaction = _txTransaction
@@ -29,7 +29,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                         command.Parameters.Add(p)
                     Next
                 End If
-                If tx Then
+                If ownConn Then
                     ' Only a fresh connection is opened here; the shared one is already open.
                     Await dbcon.OpenAsync()
                 End If
@@ -51,7 +51,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
             ' details.
             Throw New Exception("DB.TableAsync Error: " & ex.Message, ex)
         Finally
-            If tx Then
+            If ownConn Then
                 ' Runs on success and failure alike; the shared connection is left open for its
                 ' transaction.
                 dbcon.Dispose()
@@ -60,14 +60,14 @@ Partial Public NotInheritable Class MSSQLDBHelperE
     End Function
     'Wrapper to use 	with	Await ExecuteAsync(...) 
     Public Shared Async Function ExecuteAsync(sql As String, ParamArray parameters As DbParameter()) As Task(Of Integer)
-        Dim tx = _txConnection Is Nothing
-        Dim dbcon = If(tx, CreateNewConnection(), _txConnection)
+        Dim ownConn = _txConnection Is Nothing
+        Dim dbcon = If(ownConn, CreateNewConnection(), _txConnection)
 
         Try
             Using command = dbcon.CreateCommand()
                 command.CommandText = sql
                 command.CommandTimeout = CommandTimeout
-                If Not tx Then
+                If Not ownConn Then
                     command.Transaction = _txTransaction
                 End If
 
@@ -76,7 +76,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                         command.Parameters.Add(p)
                     Next
                 End If
-                If tx Then
+                If ownConn Then
                     Await dbcon.OpenAsync()
                 End If
 
@@ -88,21 +88,21 @@ Partial Public NotInheritable Class MSSQLDBHelperE
             LastError = ex.Message
             Throw New Exception("DB.ExecuteAsync Error: " & ex.Message, ex)
         Finally
-            If tx Then
+            If ownConn Then
                 dbcon.Dispose()
             End If
         End Try
     End Function
 	'Wrapper to use 	with	Await ScalarAsync(...) 
 	Public Shared Async Function ScalarAsync(sql As String, ParamArray parameters As DbParameter()) As Task(Of Object)
-        Dim tx = _txConnection Is Nothing
-        Dim dbcon = If(tx, CreateNewConnection(), _txConnection)
+        Dim ownConn = _txConnection Is Nothing
+        Dim dbcon = If(ownConn, CreateNewConnection(), _txConnection)
 
         Try
             Using command = dbcon.CreateCommand()
                 command.CommandText = sql
                 command.CommandTimeout = CommandTimeout
-                If Not tx Then
+                If Not ownConn Then
                     command.Transaction = _txTransaction
                 End If
 
@@ -111,7 +111,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
                         command.Parameters.Add(p)
                     Next
                 End If
-                If tx Then
+                If ownConn Then
                     Await dbcon.OpenAsync()
                 End If
 
@@ -124,7 +124,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
             LastError = ex.Message
             Throw New Exception("DB.ScalarAsync Error: " & ex.Message, ex)
         Finally
-            If tx Then
+            If ownConn Then
                 dbcon.Dispose()
             End If
         End Try

@@ -138,20 +138,20 @@ Partial Public NotInheritable Class MSSQLDBHelperE
     ''' DB.P("@Id", 5), DB.P("@Name", "Ram"), DB.P("@Mob", DBNull.Value)
     ''' </example>
     Public Shared Function P(ByVal name As String, ByVal value As Object) As DbParameter
-        Dim cmd = Factory.CreateParameter()
-        cmd.ParameterName = name
-        cmd.Value = If(value Is Nothing, DBNull.Value, value)
-        Return cmd
+        Dim prm = Factory.CreateParameter()
+        prm.ParameterName = name
+        prm.Value = If(value Is Nothing, DBNull.Value, value)
+        Return prm
     End Function
 
     ''' <summary>Type-specific parameter helper (NVarChar, Int, DateTime etc.)</summary>
     Public Shared Function P(ByVal name As String, ByVal dbType As DbType, ByVal size As Integer, ByVal direction As ParameterDirection) As DbParameter
-        Dim cmd = Factory.CreateParameter()
-        cmd.ParameterName = name
-        cmd.DbType = dbType
-        cmd.Size = size
-        cmd.Direction = direction
-        Return cmd
+        Dim prm = Factory.CreateParameter()
+        prm.ParameterName = name
+        prm.DbType = dbType
+        prm.Size = size
+        prm.Direction = direction
+        Return prm
     End Function
 
 #End Region
