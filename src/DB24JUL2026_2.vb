@@ -209,11 +209,8 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteIntegerAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Integer)
 
-        Dim x As Object
-
         ' There is no Try here; failures surface through the handler inside ExecuteScalarAsync.
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToInt(x)
+        Return ToInt(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -224,10 +221,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteIntegerSPAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Integer)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToInt(x)
+        Return ToInt(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -238,10 +232,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteDecimalAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -252,10 +243,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteDecimalSPAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -266,10 +254,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteStringAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of String)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToStringValue(x)
+        Return ToStringValue(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -280,10 +265,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteStringSPAsync(sConnectionString As String, Sql As String, _
                                          ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of String)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToStringValue(x)
+        Return ToStringValue(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -294,10 +276,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteDateAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Date)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToDate(x)
+        Return ToDate(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -308,10 +287,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteDateSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Date)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToDate(x)
+        Return ToDate(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -322,10 +298,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteBooleanAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToBool(x)
+        Return ToBool(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -336,10 +309,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteBooleanSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToBool(x)
+        Return ToBool(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -412,11 +382,8 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteRowCountAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Integer)
 
-        Dim x As Integer
-
         ' This returns the raw count, including -1 when none is reported.
-        x = Await ExecuteNonQueryAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteNonQueryAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -427,10 +394,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteRowCountSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Integer)
 
-        Dim x As Integer
-
-        x = Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -441,12 +405,9 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteNonQueryTestAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteNonQueryAsync(sConnectionString, Sql, Values)
         ' True only when at least one row was reported affected. A count of 0 or -1 gives False
         ' even though the statement ran without error.
-        Return (x > 0)
+        Return Await ExecuteNonQueryAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -457,10 +418,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteNonQueryTestSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values)
-        Return (x > 0)
+        Return Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -471,10 +429,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteSuccessAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteNonQueryAsync(sConnectionString, Sql, Values)
-        Return (x > 0)
+        Return Await ExecuteNonQueryAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -485,10 +440,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteSuccessSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values)
-        Return (x > 0)
+        Return Await ExecuteNonQuerySPAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -498,12 +450,9 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteTestAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteIntegerAsync(sConnectionString, Sql, Values)
         ' This tests the scalar result, not a row count. For example, SELECT COUNT(*) returning 3
         ' gives True, and returning 0 gives False.
-        Return (x > 0)
+        Return Await ExecuteIntegerAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -513,10 +462,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteTestSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As System.Threading.Tasks.Task(Of Boolean)
 
-        Dim x As Integer
-
-        x = Await ExecuteIntegerSPAsync(sConnectionString, Sql, Values)
-        Return (x > 0)
+        Return Await ExecuteIntegerSPAsync(sConnectionString, Sql, Values) > 0
 
     End Function
 
@@ -526,12 +472,9 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteNonScalarAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Integer)
 
-        Dim x As Integer
-
         ' Despite the name, this runs a scalar query and returns its first column as an Integer,
         ' not a count of affected rows.
-        x = Await ExecuteIntegerAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteIntegerAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -541,10 +484,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteNonScalarSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Integer)
 
-        Dim x As Integer
-
-        x = Await ExecuteIntegerSPAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteIntegerSPAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -554,12 +494,9 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteObjectAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Object)
 
-        Dim x As Object
-
         ' This returns the raw scalar, so callers must handle both Nothing and DBNull.Value
         ' themselves.
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteScalarAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -569,10 +506,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteObjectSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Object)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -582,10 +516,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteValueAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Object)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteScalarAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -595,10 +526,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteValueSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Object)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return x
+        Return Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
 
     End Function
 
@@ -608,10 +536,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteAmountAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -621,10 +546,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteAmountSPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -634,10 +556,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteMoneyAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -647,10 +566,7 @@ Partial Public Class DB24JUL2026_2
     Public Shared Async Function ExecuteMoneySPAsync(sConnectionString As String, Sql As String, _
                                        ParamArray Values() As SqlParameter) As Task(Of Decimal)
 
-        Dim x As Object
-
-        x = Await ExecuteScalarSPAsync(sConnectionString, Sql, Values)
-        Return ToDecimal(x)
+        Return ToDecimal(Await ExecuteScalarSPAsync(sConnectionString, Sql, Values))
 
     End Function
 
@@ -680,8 +596,7 @@ ORDER BY
             ' The XElement only carries the multi-line text, and Value returns it as added. The
             ' surrounding line breaks are whitespace to SQL Server.
             sSQL = x.Value
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL)
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL)
 
         Catch ex As Exception
             ThrowError(ex, "GetTablesAsync")
@@ -709,8 +624,7 @@ ORDER BY
 ")
 
             sSQL = x.Value
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL)
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL)
 
         Catch ex As Exception
             ThrowError(ex, "GetViewsAsync")
@@ -740,8 +654,7 @@ ORDER BY
 ")
 
             sSQL = x.Value
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL)
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL)
 
         Catch ex As Exception
             ThrowError(ex, "GetProceduresAsync")
@@ -771,8 +684,7 @@ ORDER BY
 ")
 
             sSQL = x.Value
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL)
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL)
 
         Catch ex As Exception
             ThrowError(ex, "GetFunctionsAsync")
@@ -808,8 +720,7 @@ ORDER BY
             ' The filter uses the table name alone, so same-named tables in different schemas
             ' return their columns together. CHARACTER_MAXIMUM_LENGTH is NULL for non-character
             ' types and -1 for the (max) types.
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL, {P("@TableName", sTableName)})
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL, {P("@TableName", sTableName)})
 
         Catch ex As Exception
             ThrowError(ex, "GetColumnsAsync")
@@ -844,8 +755,7 @@ AND
 ")
 
             sSQL = x.Value
-            Dim dt As DataTable = Await ExecuteTableAsync(sConnectionString, sSQL, {P("@TableName", sTableName)})
-            Return dt
+            Return Await ExecuteTableAsync(sConnectionString, sSQL, {P("@TableName", sTableName)})
 
         Catch ex As Exception
             ThrowError(ex, "GetPrimaryKeysAsync")
@@ -899,8 +809,7 @@ SELECT DB_NAME()
 
         sSQL = x.Value
 
-        Dim s As String = Await ExecuteStringAsync(sConnectionString, sSQL)
-        Return s
+        Return Await ExecuteStringAsync(sConnectionString, sSQL)
 
     End Function
 
@@ -918,8 +827,7 @@ SELECT @@SERVERNAME
 
         sSQL = x.Value
 
-        Dim s As String = Await ExecuteStringAsync(sConnectionString, sSQL)
-        Return s
+        Return Await ExecuteStringAsync(sConnectionString, sSQL)
 
     End Function
 
@@ -937,8 +845,7 @@ SELECT @@VERSION
 
         sSQL = x.Value
 
-        Dim s As String = Await ExecuteStringAsync(sConnectionString, sSQL)
-        Return s
+        Return Await ExecuteStringAsync(sConnectionString, sSQL)
 
     End Function
 
@@ -957,8 +864,7 @@ SELECT SUSER_SNAME()
 
         sSQL = x.Value
 
-        Dim s As String = Await ExecuteStringAsync(sConnectionString, sSQL)
-        Return s
+        Return Await ExecuteStringAsync(sConnectionString, sSQL)
 
     End Function
 
@@ -978,8 +884,7 @@ SELECT GETDATE()
 
         sSQL = x.Value
 
-        Dim dt As Date = Await ExecuteDateAsync(sConnectionString, sSQL)
-        Return dt
+        Return Await ExecuteDateAsync(sConnectionString, sSQL)
 
     End Function
 
@@ -995,10 +900,7 @@ SELECT GETDATE()
 
         Try
 
-            Dim i As Integer
-
-            i = Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values)
-            Return (i > 0)
+            Return Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values) > 0
 
         Catch ex As Exception
             ThrowError(ex, "InsertRecordAsync")
@@ -1014,10 +916,7 @@ SELECT GETDATE()
 
         Try
 
-            Dim i As Integer
-
-            i = Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values)
-            Return (i > 0)
+            Return Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values) > 0
 
         Catch ex As Exception
             ThrowError(ex, "UpdateRecordAsync")
@@ -1033,10 +932,7 @@ SELECT GETDATE()
 
         Try
 
-            Dim i As Integer
-
-            i = Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values)
-            Return (i > 0)
+            Return Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values) > 0
 
         Catch ex As Exception
             ThrowError(ex, "DeleteRecordAsync")
@@ -1052,13 +948,10 @@ SELECT GETDATE()
 
         Try
 
-            Dim i As Integer
-
             ' What "save" means depends entirely on sSQL. The result is True only when at least
             ' one row was affected, so an UPDATE that matched nothing returns False without an
             ' error.
-            i = Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values)
-            Return (i > 0)
+            Return Await ExecuteNonQueryAsync(sConnectionString, sSQL, Values) > 0
 
         Catch ex As Exception
             ThrowError(ex, "SaveRecordAsync")
