@@ -38,9 +38,7 @@ Partial Public Class MSSQLDBHelperB
                          End Using
                          Return dt
                      End Function)
-        Dim ret As DataTable
-        ret = Await t
-        Return ret
+        Return Await t
     End Function
 
     Private Async Function _ExecuteInsertUpdateCommandAsync(q As String, param As SqlParameter()) As Task(Of Integer)
@@ -177,8 +175,7 @@ Partial Public Class MSSQLDBHelperB
     Private Async Function _ScalarTextAsync(Of T)(q As String, param As SqlParameter()) As Task(Of String)
         Dim tsk As Task(Of String)
         tsk = Task.Run(Async Function()
-                           Dim v As String = Await ScalarText(Of String)(q, param)
-                           Return v
+                           Return Await ScalarText(Of String)(q, param)
                        End Function)
         Return Await tsk
     End Function
@@ -186,8 +183,7 @@ Partial Public Class MSSQLDBHelperB
     Private Async Function _ScalarSPAsync(Of T)(sp As String, param As SqlParameter()) As Task(Of String)
         Dim tsk As Task(Of String)
         tsk = Task.Run(Async Function()
-                           Dim v As String = Await ScalarSP(Of String)(sp, param)
-                           Return v
+                           Return Await ScalarSP(Of String)(sp, param)
                        End Function)
         Return Await tsk
     End Function
@@ -195,8 +191,7 @@ Partial Public Class MSSQLDBHelperB
     Private Async Function _ScalarTextAsync1(Of T)(q As String, param As SqlParameter()) As Task(Of String)
         Dim tsk As Task(Of String)
         tsk = Task.Run(Async Function()
-                           Dim v As String = Await ScalarText(Of String)(q, param)
-                           Return v
+                           Return Await ScalarText(Of String)(q, param)
                        End Function)
         Return Await tsk
     End Function
@@ -204,8 +199,7 @@ Partial Public Class MSSQLDBHelperB
     Private Async Function _ScalarSPAsync1(Of T)(sp As String, param As SqlParameter()) As Task(Of String)
         Dim tsk As Task(Of String)
         tsk = Task.Run(Async Function()
-                           Dim v As String = Await ScalarSP(Of String)(sp, param)
-                           Return v
+                           Return Await ScalarSP(Of String)(sp, param)
                        End Function)
         Return Await tsk
     End Function

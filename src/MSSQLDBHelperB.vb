@@ -108,24 +108,20 @@ Partial Public Class MSSQLDBHelperB
     Public Async Function JsonText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
         ' The first column of every row is read, because SQL Server sends output longer than 2,033
         ' characters in several rows; a NULL or missing result comes back as Nothing.
-        Dim t = Joined(Await SelectText(sql, p))
         ' may already be JSON
-        Return t
+        Return Joined(Await SelectText(sql, p))
     End Function
 
     Public Async Function XmlText(sql As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim x = Joined(Await SelectText(sql, p))
-        Return x
+        Return Joined(Await SelectText(sql, p))
     End Function
 
     Public Async Function JsonSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim t = Joined(Await SelectSP(procedureName, p))
-        Return t
+        Return Joined(Await SelectSP(procedureName, p))
     End Function
 
     Public Async Function XmlSP(procedureName As String, ParamArray p As SqlParameter()) As Task(Of String)
-        Dim x = Joined(Await SelectSP(procedureName, p))
-        Return x
+        Return Joined(Await SelectSP(procedureName, p))
     End Function
 
     ''' <summary>

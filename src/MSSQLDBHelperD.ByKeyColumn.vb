@@ -110,8 +110,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Using connection As New SqlConnection(_connectionString)
             Await connection.OpenAsync()
             Using command = CreateCommand(connection, Nothing, procedureName, CommandType.StoredProcedure, args)
-                Dim result As Object = Await command.ExecuteScalarAsync()
-                Return ConvertResult(Of T)(result)
+                Return ConvertResult(Of T)(Await command.ExecuteScalarAsync())
             End Using
         End Using
     End Function

@@ -24,13 +24,11 @@ Partial Public NotInheritable Class MSSQLDBHelperD
     End Function
 
     Public Shared Function P(name As String, value As Object, size As Integer) As SqlParameter
-        Dim prm As New SqlParameter(name, If(value, DBNull.Value)) With {.Size = size}
-        Return prm
+        Return New SqlParameter(name, If(value, DBNull.Value)) With {.Size = size}
     End Function
 
     Public Shared Function P(name As String, type As SqlDbType, value As Object) As SqlParameter
-        Dim prm As New SqlParameter(name, type) With {.Value = If(value, DBNull.Value)}
-        Return prm
+        Return New SqlParameter(name, type) With {.Value = If(value, DBNull.Value)}
     End Function
 
     ''' <summary>
@@ -38,8 +36,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
     ''' nonzero size.
     ''' </summary>
     Public Shared Function Out(name As String, type As SqlDbType, Optional size As Integer = 0) As SqlParameter
-        Dim prm As New SqlParameter(name, type, size) With {.Direction = ParameterDirection.Output}
-        Return prm
+        Return New SqlParameter(name, type, size) With {.Direction = ParameterDirection.Output}
     End Function
 
     Public Shared Function ReturnValue() As SqlParameter
@@ -75,8 +72,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Using cn As New SqlConnection(_connectionString)
             Dim cmd = CreateCommand(cn, Nothing, sql, CommandType.Text, parameters)
             Await cn.OpenAsync()
-            Dim result = Await cmd.ExecuteScalarAsync()
-            Return ConvertResult(Of T)(result)
+            Return ConvertResult(Of T)(Await cmd.ExecuteScalarAsync())
         End Using
     End Function
 
@@ -105,8 +101,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
             Dim cmd = CreateCommand(cn, Nothing, sql, CommandType.Text, prms.ToArray)
 
             Await cn.OpenAsync()
-            Dim scalar = Await cmd.ExecuteScalarAsync()
-            Return ConvertResult(Of Guid)(scalar)
+            Return ConvertResult(Of Guid)(Await cmd.ExecuteScalarAsync())
         End Using
     End Function
 
@@ -182,8 +177,7 @@ Partial Public NotInheritable Class MSSQLDBHelperD
         Using cn As New SqlConnection(_connectionString)
             Dim cmd = CreateCommand(cn, Nothing, procedureName, CommandType.StoredProcedure, parameters)
             Await cn.OpenAsync()
-            Dim result = Await cmd.ExecuteScalarAsync()
-            Return ConvertResult(Of T)(result)
+            Return ConvertResult(Of T)(Await cmd.ExecuteScalarAsync())
         End Using
     End Function
 

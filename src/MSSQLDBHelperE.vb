@@ -517,8 +517,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
     ''' Dim json = DB.Json("SELECT Id, Name, Qty FROM Stock")
     ''' </example>
     Public Shared Function Json(sql As String, ParamArray params As DbParameter()) As String
-        Dim dt = Table(sql, params)
-        Return DataTableToJson(dt)
+        Return DataTableToJson(Table(sql, params))
     End Function
 
     ''' <summary>SQL result ko XML string mein convert karo</summary>
@@ -533,14 +532,12 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
     ''' <summary>SQL result ko CSV string mein convert karo - Excel export ke liye</summary>
     Public Shared Function Csv(sql As String, ParamArray params As DbParameter()) As String
-        Dim dt = Table(sql, params)
-        Return DataTableToCsv(dt)
+        Return DataTableToCsv(Table(sql, params))
     End Function
 
     ''' <summary>SQL result ko CSV file mein save karo</summary>
     Public Shared Sub SaveCsv(sql As String, filePath As String, ParamArray params As DbParameter())
-        Dim csvText = Csv(sql, params)
-        File.WriteAllText(filePath, csvText)
+        File.WriteAllText(filePath, Csv(sql, params))
     End Sub
 
     ''' <summary>DataTable ko JSON string mein convert karo - built-in, bina library</summary>
@@ -939,8 +936,7 @@ Partial Public NotInheritable Class MSSQLDBHelperE
 
     ''' <summary>SQL script file path se read karke run karo</summary>
     Public Shared Function RunScriptFile(filePath As String, Optional useTransaction As Boolean = True) As Integer
-        Dim scriptText = File.ReadAllText(filePath)
-        Return RunScript(scriptText, useTransaction)
+        Return RunScript(File.ReadAllText(filePath), useTransaction)
     End Function
 
     ''' <summary>GO delimiter se script ko individual statements mein split karo</summary>

@@ -11,14 +11,9 @@ Partial Public Class MSSQLDBHelperF
     '''    Dim dr As DataRow = Await db.Get_SingleAsync("SELECT * FROM Customers", param)
     ''' </summary>
     Public Async Function Get_SingleAsync(selectStr As String, ByVal param As DBParameter()) As Task(Of DataRow)
-        Dim dt As DataTable = Await ds_SelectAsync(selectStr, param)        
-        Dim dr As DataRow
-        dr = Nothing
+        Dim dt As DataTable = Await ds_SelectAsync(selectStr, param)
         ' An empty result gives Nothing, and rows after the first are loaded but ignored.
-        If dt.Rows.Count <> 0 Then
-            dr = dt.Rows(0)
-        End If
-        Return dr        
+        Return If(dt.Rows.Count <> 0, dt.Rows(0), Nothing)
     End Function
 
     ''' <summary>
@@ -41,9 +36,8 @@ Partial Public Class MSSQLDBHelperF
     ''' Uses COUNT(*)
     ''' </summary>
     Public Async Function ds_SelectExistAsync(tblName As String, tblCriteria As String, param() As DBParameter) As Task(Of Boolean)
-        Dim countObj As Object = Await ds_SelectValueAsync("SELECT COUNT(*) FROM " & tblName & " WHERE " & tblCriteria, param)
-        ' COUNT(*) always returns one row, so countObj is never Nothing.
-        Return CInt(countObj) > 0
+        ' COUNT(*) always returns one row, so the value is never Nothing.
+        Return CInt(Await ds_SelectValueAsync("SELECT COUNT(*) FROM " & tblName & " WHERE " & tblCriteria, param)) > 0
     End Function
 
     ''' <summary>
